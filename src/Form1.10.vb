@@ -3,9 +3,6 @@ Imports System.IO
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Private Const MX As Integer = 39
-    Private Const MY As Integer = 29
-
     ''' <summary>
     ''' Writes one value per line to FN: 14 scalar fields, 12 split times, then 197 map cells, 223
     ''' lines in all. Whatever reads the file must take the lines back in exactly this order, so add

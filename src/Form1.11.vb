@@ -3,9 +3,6 @@ Imports System.IO
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Private Const MX As Integer = 39
-    Private Const MY As Integer = 29
-
     'Movement & Mapping Variables
 
     'Accessible Controls

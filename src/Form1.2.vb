@@ -122,6 +122,9 @@ Partial Public Class Form1
 
             ' The Load event does not return until the game loop ends, so the form has to be shown
             ' here or the loop would run with no visible window.
+            ' Under Mono a form shown from inside its own Load handler is not mapped unless it is
+            ' hidden first.
+            Me.Hide()
             Me.Show()
             Me.Focus()
             Running = True

@@ -9,25 +9,6 @@ Imports Microsoft.DirectX.AudioVideoPlayback
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Const GeneralWall As String = "3/?""#_‹Ž’ºš›œ" & ChrW(&H9D) & "ž´–1+$,()*PRT`ŠŒ‘Ÿ¡¨¥¦³" & ChrW(&H94)
-    ''' <summary>
-    ''' Tile codes tested against the tile being entered; every set includes GeneralWall. The Crn
-    ''' variants apply when the figure spans two rows or columns, with one set for each entered
-    ''' tile.
-    ''' </summary>
-    Const DesBLeftWll As String = "5DFHJKMNdfhjkmnt" & GeneralWall
-    Const DesBLeftUpCrnWll As String = "DFHJKMNdfhjkmn" & GeneralWall & "5CGILcgilt"
-    Const DesBLeftDnCrnWll As String = "DFHJKMNdfhjkmn" & GeneralWall & "5AEILaeilt"
-    Const DesBUpWll As String = "5CGIJLMNcgijlmnu" & GeneralWall
-    Const DesBUpLfCrnWll As String = "CGIJLMNcgijlmn" & GeneralWall & "5DFHKdfhku"
-    Const DesBUpRtCrnWll As String = "CGIJLMNcgijlmn" & GeneralWall & "5BEHKbehku"
-    Const DesBRightWll As String = "5BEHIKLMbehiklmr" & GeneralWall
-    Const DesBRightUpCrnWll As String = "BEHIKLMbehiklm" & GeneralWall & "5CGJNcgjnr"
-    Const DesBRightDnCrnWll As String = "BEHIKLMbehiklm" & GeneralWall & "5AFGNafgnr"
-    Const DesBDownWll As String = "AEFGKLNaefgklns" & GeneralWall
-    Const DesBDownLfCrnWll As String = "AEFGKLNaefgkln" & GeneralWall & "DHJMdjhms"
-    Const DesBDownRtCrnWll As String = "AEFGKLNaefgkln" & GeneralWall & "BHIMbhims"
-
     ''' <summary>
     ''' True if any tile under the figure's four corners is in Mask. Tiles are 20 px and the figure
     ''' is 16 px, so the corners sit at +0 and +15. For example, X=35 samples columns 1 and 2.

@@ -4,12 +4,6 @@ Imports System.Math
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    ''' <summary>
-    ''' These are the highest column and row indexes of a 40 by 30 tile map.
-    ''' </summary>
-    Private Const MX = 39, MY = 29
-    Private Const GeneralWall As String = "3/?""#_‹Ž’ºš›œ" & ChrW(157) & "ž" & ChrW(180) & "–1+$,()*PRT`ŠŒ‘Ÿ¡¨¥¦³" & ChrW(148)
-
     Private Sub Movement()
         Dim RedLeft As Integer
         Dim GreenLeft As Integer
@@ -608,6 +602,57 @@ Partial Public Class Form1
                 End If
             Next
         Next
+    End Sub
+
+    ''' <summary>
+    ''' Falling into a crevice kills, so the death sequence starts and respawns at the last save point.
+    ''' </summary>
+    Private Sub HoleHandling()
+        Dispmode = DispModes.Death
+        SecTick = 0
+    End Sub
+
+    ''' <summary>
+    ''' ">" leads down to map MapID + 1 and "<" up to MapID - 1. The player keeps its place, the
+    ''' cooldown stops the stairs there firing at once, and a landing inside a wall is pushed back.
+    ''' </summary>
+    Private Sub TakeTheStairs(ByVal down As Boolean)
+        If down Then EnterMap(MapID + 1) Else EnterMap(MapID - 1)
+        TeleportCooldown = TELEPORTCOOLDOWNMAX
+        LandResolve = SELFSIZE \ MOVEMENTSIZE
+    End Sub
+
+    ''' <summary>
+    ''' Every warpstone leads to the SFlag Shrine, map MM, where the roll call starts.
+    ''' </summary>
+    Private Sub WarpStone()
+        EnterMap(MM)
+        Dispmode = DispModes.FlagRoll
+        SecTick = 0
+    End Sub
+
+    ''' <summary>
+    ''' A checkpoint saves the slot, which also moves the restart point. A test run has no file name,
+    ''' so SaveGame writes nothing.
+    ''' </summary>
+    Private Sub CheckPoint()
+        SaveGame(Filename)
+    End Sub
+
+    ''' <summary>
+    ''' MapApplyProperties derives MapID from SGV, so a map is entered through the first world cell
+    ''' that holds it. A map that no cell holds leaves SGV as it is.
+    ''' </summary>
+    Private Sub EnterMap(ByVal MI As Integer)
+        Dim CurX As Integer, CurY As Integer
+
+        For CurX = 0 To GX
+            For CurY = 0 To GY
+                If WorldMapIndex(CurX, CurY) = MI Then SGV = New Point(CurX, CurY) : CurX = GX : CurY = GY
+            Next
+        Next
+        MapApplyProperties()
+        SetMapVertexBufferData(MapVxB, D9, MapID)
     End Sub
 
     ''' <summary>

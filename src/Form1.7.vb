@@ -3,9 +3,6 @@ Imports Microsoft.DirectX.Direct3D
 
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
-    Private Const MX As Integer = 39
-    Private Const MY As Integer = 29
-    Private Const RAINDROPCOUNTEX As Integer = 3199
 
     Private Sub MapApplyProperties()
         MapID = WorldMapIndex(SGV.X, SGV.Y)

@@ -1,36 +1,6 @@
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    ''' <summary>
-    ''' Reciprocal of the square root of 3, so (±IRThree, ±IRThree, IRThree) has length 1 and makes
-    ''' corner normals lean outward. Centre normals point straight up.
-    ''' </summary>
-    Const IRThree As Single = 1.0F / 1.732050807569F
-    ''' <summary>
-    ''' A terrain texture cell is 2 x dTX = 1/64 wide and 2 x dTY = 1/32 tall. dTX and dTY alone are
-    ''' the half-cell offsets used for the tile centre.
-    ''' </summary>
-    Const dTX As Single = 1.0F / 128.0F
-    Const dTY As Single = 1.0F / 64.0F
-
-    ''' <summary>
-    ''' Last tile index on each axis: 40 x 30 tiles of 20 units, 800 x 600 in all.
-    ''' </summary>
-    Const MX As Int32 = 39
-    Const MY As Int32 = 29
-
-    ''' <summary>
-    ''' Five lifts of six vertices fill sprite vertices 0 to 29, and the player quad starts at this
-    ''' index.
-    ''' </summary>
-    Const NUMPRIMITIVESFORSPRITES As Integer = 6 * 5
-
-    ''' <summary>
-    ''' Last vertex of the player quad, which uses 30 to 35.
-    ''' </summary>
-    Const CHARLINECOUNT As Integer = NUMPRIMITIVESFORSPRITES + 5
-
-
     Private Sub SetMapVertexBufferData(ByVal vxbf As Microsoft.DirectX.Direct3D.VertexBuffer, ByVal D9 As Microsoft.DirectX.Direct3D.Device, ByVal MI As Integer)
         Dim X As Integer
         Dim Y As Integer

@@ -60,6 +60,7 @@ Partial Public Class Form1
     Private Const Chr21 As String = ChrW(21)
     Private Const Chr141 As String = ChrW(141)
     Private Const Chr127 As String = ChrW(127)
+    Private Const ConveyorBelt As Integer = 118 'v, the first conveyor tile
     Private Const ChrBelts As String = Chr(ConveyorBelt)
     Private Const NotHyphen As String = "–"   '-
     Private Const NotSpace As String = ChrW(&HA0) 'space
