@@ -48,27 +48,15 @@ Friend Class Game
         Me.Folder = Folder
         mono_runtime_set_main_args(1, {Path.Combine(Folder, "Quadrill2.exe")})
         Dim Count As Integer
-        Using T As New Timer With {.Interval = 1}
+        ' The timer is stopped while Pass runs, so that it is called at most once in a DoEvents.
+        Using T As New Timer With {.Interval = 5}
             AddHandler T.Tick, Sub()
+                                   T.Stop()
                                    Count += 1
-                                   If Not Pass(Me, Count) Then Me("Running") = False
+                                   If Pass(Me, Count) Then T.Start() Else Me("Running") = False
                                End Sub
             T.Start()
             F.Show()
-        End Using
-    End Sub
-
-    ''' <summary>Runs the loop again from the state the game was left in.</summary>
-    Public Sub Play(ByVal Pass As Func(Of Game, Integer, Boolean))
-        Dim Count As Integer
-        Using T As New Timer With {.Interval = 1}
-            AddHandler T.Tick, Sub()
-                                   Count += 1
-                                   If Not Pass(Me, Count) Then Me("Running") = False
-                               End Sub
-            T.Start()
-            Me("Running") = True
-            Run("FormD_Load", F, EventArgs.Empty)
         End Using
     End Sub
 
