@@ -47,13 +47,14 @@ Friend Class Game
     Public Sub New(ByVal Folder As String, ByVal Pass As Func(Of Game, Integer, Boolean))
         Me.Folder = Folder
         mono_runtime_set_main_args(1, {Path.Combine(Folder, "Quadrill2.exe")})
-        Dim Count As Integer
-        ' The timer is stopped while Pass runs, so that it is called at most once in a DoEvents.
-        Using T As New Timer With {.Interval = 5}
+        Dim Count As Integer, LastCooldown As Integer
+        Using T As New Timer With {.Interval = 1}
+            ' The loop lowers ExitCooldown on every pass, so Pass is called once a pass.
             AddHandler T.Tick, Sub()
-                                   T.Stop()
+                                   If CInt(Me("ExitCooldown")) = LastCooldown Then Return
                                    Count += 1
-                                   If Pass(Me, Count) Then T.Start() Else Me("Running") = False
+                                   If Not Pass(Me, Count) Then Me("Running") = False
+                                   LastCooldown = CInt(Me("ExitCooldown"))
                                End Sub
             T.Start()
             F.Show()
@@ -80,6 +81,13 @@ Friend Class Game
 
     Public Sub KeyUp(ByVal Key As Keys)
         Run("Form1_KeyUp", F, New KeyEventArgs(Key))
+    End Sub
+
+    ''' <summary>Puts map MI in world cell (X, Y) and enters it, as the scroll does.</summary>
+    Public Sub EnterCell(ByVal X As Integer, ByVal Y As Integer, ByVal MI As Integer)
+        CType(Me("WorldMapIndex"), Integer(,))(X, Y) = MI
+        Me("SGV") = New Point(X, Y)
+        Run("MapApplyProperties")
     End Sub
 
     ''' <summary>A cell of the current map, or of map MI.</summary>

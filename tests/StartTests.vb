@@ -17,4 +17,19 @@ Public Class StartTests
             Assert.Equal(223, File.ReadAllLines(Slots(0)).Length)
         End Using
     End Sub
+
+    ''' <summary>Job 1: under Mono the window shown from FormD_Load is mapped and has the focus.</summary>
+    <Fact>
+    Public Sub WindowIsMappedAndFocused()
+        Dim Mapped As Object = Nothing, Focused As Boolean
+        Dim G As New Game(Function(Gm, Pass)
+                              ' Mono keeps whether X has mapped a window in its own Hwnd object.
+                              Dim HwndType As Type = GetType(Form).Assembly.GetType("System.Windows.Forms.Hwnd")
+                              Mapped = HwndType.GetProperty("Mapped").GetValue(HwndType.GetMethod("ObjectFromHandle").Invoke(Nothing, {Gm.F.Handle}))
+                              Focused = Gm.F.Focused
+                              Return Pass < 3
+                          End Function)
+        Assert.Equal(True, Mapped)
+        Assert.True(Focused)
+    End Sub
 End Class

@@ -1,12 +1,6 @@
 ''' <summary>Jobs 10, 11 and 14: crevices, stairs, warpstone, checkpoint and the roll call they start.</summary>
 Public Class TileEffectTests
-    ''' <summary>Puts map MI in world cell (X, Y) and enters it, as the scroll does.</summary>
-    Private Shared Sub EnterMap(ByVal G As Game, ByVal MI As Integer, ByVal X As Integer, ByVal Y As Integer)
-        CType(G("WorldMapIndex"), Integer(,))(X, Y) = MI
-        G("SGV") = New Point(X, Y)
-        G.Run("MapApplyProperties")
-    End Sub
-
+    ''' <summary>Job 10, crevices and jumping: falling in starts the death sequence, jump boots carry the player over.</summary>
     <Fact>
     Public Sub CreviceKillsAndJumpBootsCarryOver()
         Dim G As New Game()
@@ -23,10 +17,11 @@ Public Class TileEffectTests
         Assert.Equal(Form1.DispModes.Regular, G("Dispmode"))
     End Sub
 
+    ''' <summary>Job 11, stairs: ">" and "<" change map and world cell; a landing in a wall is pushed back, or kills.</summary>
     <Fact>
     Public Sub StairsChangeMapAndPushBackALandingInAWall()
         Dim G As New Game()
-        EnterMap(G, 4, 2, 2)
+        G.EnterCell(2, 2, 4)
         CType(G("WorldMapIndex"), Integer(,))(7, 8) = 5
         CType(G("WorldMapIndex"), Integer(,))(1, 1) = 3
         G.Cell(5, 5) = ">" : G.Cell(6, 5) = ">"
@@ -49,6 +44,10 @@ Public Class TileEffectTests
         Assert.Equal(Form1.DispModes.Death, G("Dispmode"))
     End Sub
 
+    ''' <summary>
+    ''' Job 11, warpstone, and job 14, flag roll call: the warpstone leads to the shrine, map MM, where
+    ''' the roll call marks a held SFlag and says "You are the winner." only with all twelve.
+    ''' </summary>
     <Fact>
     Public Sub WarpstoneStartsTheRollCallOnTheShrine()
         Dim Seen As New List(Of Object)
@@ -80,6 +79,7 @@ Public Class TileEffectTests
         Assert.Equal(New Object() {Form1.DispModes.FlagRoll, 262, New Point(9, 9), "'", "0", False, True, Form1.DispModes.Regular}, Seen)
     End Sub
 
+    ''' <summary>Job 11, checkpoint: it writes the slot and moves the restart point; a test run writes none.</summary>
     <Fact>
     Public Sub CheckpointSavesTheSlotAndMovesTheRestartPoint()
         Dim G As New Game()
