@@ -53,7 +53,6 @@ Namespace Microsoft.DirectX.Direct3D
         Point = 1
     End Enum
     Public Enum PresentInterval
-        [Default] = 0
         One = 1
     End Enum
     Public Enum SwapEffect
