@@ -16,245 +16,247 @@ Partial Public Class Form1
         Dim Temp As String
         Dim SR As New StreamReader(FN)
 
-        ' Integer.Parse and Boolean.Parse throw on a malformed line, and also on a missing one,
-        ' where ReadLine returns Nothing. Fields are assigned one at a time, so those read before
-        ' a failure keep their new values.
-        Temp = SR.ReadLine
-        Self.X = Integer.Parse(Temp)
-        Temp = SR.ReadLine
-        Self.Y = Integer.Parse(Temp)
-        Temp = SR.ReadLine
-        SGV.X = Integer.Parse(Temp)
-        Temp = SR.ReadLine
-        SGV.Y = Integer.Parse(Temp)
-        Temp = SR.ReadLine
-        HasRaft = Boolean.Parse(Temp)
-        Temp = SR.ReadLine
-        RedKeys = Integer.Parse(Temp)
-        Temp = SR.ReadLine
-        GreenKeys = Integer.Parse(Temp)
-        Temp = SR.ReadLine
-        BlueKeys = Integer.Parse(Temp)
-        Temp = SR.ReadLine
-        Passes = Integer.Parse(Temp)
-        Temp = SR.ReadLine
-        HasJumpBoots = Boolean.Parse(Temp)
-        Temp = SR.ReadLine
-        IconCount = Integer.Parse(Temp)
-        Temp = SR.ReadLine
-        SFlagFlags = Integer.Parse(Temp)
-        Temp = SR.ReadLine
-        Score = Integer.Parse(Temp)
-        Temp = SR.ReadLine
-        Tick = Integer.Parse(Temp)
-
-        ' TimeSplits must already hold at least 12 elements.
-        For ub As Integer = 0 To 11
+        Try
+            ' Integer.Parse and Boolean.Parse throw on a malformed line, and also on a missing one,
+            ' where ReadLine returns Nothing. Fields are assigned one at a time, so those read before
+            ' a failure keep their new values.
             Temp = SR.ReadLine
-            TimeSplits(ub) = Integer.Parse(Temp)
-        Next ub
+            Self.X = Integer.Parse(Temp)
+            Temp = SR.ReadLine
+            Self.Y = Integer.Parse(Temp)
+            Temp = SR.ReadLine
+            SGV.X = Integer.Parse(Temp)
+            Temp = SR.ReadLine
+            SGV.Y = Integer.Parse(Temp)
+            Temp = SR.ReadLine
+            HasRaft = Boolean.Parse(Temp)
+            Temp = SR.ReadLine
+            RedKeys = Integer.Parse(Temp)
+            Temp = SR.ReadLine
+            GreenKeys = Integer.Parse(Temp)
+            Temp = SR.ReadLine
+            BlueKeys = Integer.Parse(Temp)
+            Temp = SR.ReadLine
+            Passes = Integer.Parse(Temp)
+            Temp = SR.ReadLine
+            HasJumpBoots = Boolean.Parse(Temp)
+            Temp = SR.ReadLine
+            IconCount = Integer.Parse(Temp)
+            Temp = SR.ReadLine
+            SFlagFlags = Integer.Parse(Temp)
+            Temp = SR.ReadLine
+            Score = Integer.Parse(Temp)
+            Temp = SR.ReadLine
+            Tick = Integer.Parse(Temp)
 
-        ' Map lines are stored unparsed, so a short file raises no error here. Cells past the end
-        ' of the file receive Nothing.
-        Temp = SR.ReadLine : Map(34, 4, 5) = Temp
-        Temp = SR.ReadLine : Map(2, 7, 5) = Temp
-        Temp = SR.ReadLine : Map(14, 24, 5) = Temp
-        Temp = SR.ReadLine : Map(18, 18, 7) = Temp
-        Temp = SR.ReadLine : Map(19, 18, 7) = Temp
-        Temp = SR.ReadLine : Map(4, 19, 10) = Temp
-        Temp = SR.ReadLine : Map(5, 27, 13) = Temp
-        Temp = SR.ReadLine : Map(29, 27, 23) = Temp
-        Temp = SR.ReadLine : Map(34, 14, 24) = Temp
-        Temp = SR.ReadLine : Map(32, 8, 29) = Temp
-        Temp = SR.ReadLine : Map(34, 11, 29) = Temp
-        Temp = SR.ReadLine : Map(7, 10, 30) = Temp
-        Temp = SR.ReadLine : Map(32, 10, 31) = Temp
-        Temp = SR.ReadLine : Map(20, 4, 32) = Temp
-        Temp = SR.ReadLine : Map(33, 16, 32) = Temp
-        Temp = SR.ReadLine : Map(20, 17, 33) = Temp
-        Temp = SR.ReadLine : Map(22, 25, 34) = Temp
-        Temp = SR.ReadLine : Map(8, 2, 37) = Temp
-        Temp = SR.ReadLine : Map(35, 2, 38) = Temp
-        Temp = SR.ReadLine : Map(6, 14, 39) = Temp
-        Temp = SR.ReadLine : Map(37, 28, 41) = Temp
-        Temp = SR.ReadLine : Map(18, 20, 44) = Temp
-        Temp = SR.ReadLine : Map(27, 4, 51) = Temp
-        Temp = SR.ReadLine : Map(24, 16, 52) = Temp
-        Temp = SR.ReadLine : Map(26, 14, 53) = Temp
-        Temp = SR.ReadLine : Map(28, 10, 55) = Temp
-        Temp = SR.ReadLine : Map(33, 15, 62) = Temp
-        Temp = SR.ReadLine : Map(10, 4, 63) = Temp
-        Temp = SR.ReadLine : Map(6, 6, 66) = Temp
-        Temp = SR.ReadLine : Map(3, 14, 66) = Temp
-        Temp = SR.ReadLine : Map(12, 19, 66) = Temp
-        Temp = SR.ReadLine : Map(5, 15, 67) = Temp
-        Temp = SR.ReadLine : Map(33, 6, 70) = Temp
-        Temp = SR.ReadLine : Map(17, 12, 71) = Temp
-        Temp = SR.ReadLine : Map(29, 17, 73) = Temp
-        Temp = SR.ReadLine : Map(4, 25, 75) = Temp
-        Temp = SR.ReadLine : Map(20, 12, 80) = Temp
-        Temp = SR.ReadLine : Map(12, 17, 81) = Temp
-        Temp = SR.ReadLine : Map(5, 4, 83) = Temp
-        Temp = SR.ReadLine : Map(34, 12, 84) = Temp
-        Temp = SR.ReadLine : Map(13, 14, 90) = Temp
-        Temp = SR.ReadLine : Map(14, 9, 92) = Temp
-        Temp = SR.ReadLine : Map(34, 16, 92) = Temp
-        Temp = SR.ReadLine : Map(15, 18, 93) = Temp
-        Temp = SR.ReadLine : Map(36, 10, 95) = Temp
-        Temp = SR.ReadLine : Map(27, 18, 99) = Temp
-        Temp = SR.ReadLine : Map(28, 16, 100) = Temp
-        Temp = SR.ReadLine : Map(14, 16, 101) = Temp
-        Temp = SR.ReadLine : Map(28, 23, 102) = Temp
-        Temp = SR.ReadLine : Map(13, 10, 104) = Temp
-        Temp = SR.ReadLine : Map(28, 24, 109) = Temp
-        Temp = SR.ReadLine : Map(26, 2, 110) = Temp
-        Temp = SR.ReadLine : Map(5, 3, 110) = Temp
-        Temp = SR.ReadLine : Map(16, 3, 110) = Temp
-        Temp = SR.ReadLine : Map(28, 19, 111) = Temp
-        Temp = SR.ReadLine : Map(30, 10, 113) = Temp
-        Temp = SR.ReadLine : Map(5, 13, 113) = Temp
-        Temp = SR.ReadLine : Map(14, 12, 114) = Temp
-        Temp = SR.ReadLine : Map(13, 13, 116) = Temp
-        Temp = SR.ReadLine : Map(7, 9, 118) = Temp
-        Temp = SR.ReadLine : Map(13, 7, 123) = Temp
-        Temp = SR.ReadLine : Map(21, 17, 123) = Temp
-        Temp = SR.ReadLine : Map(29, 14, 124) = Temp
-        Temp = SR.ReadLine : Map(23, 15, 126) = Temp
-        Temp = SR.ReadLine : Map(13, 4, 128) = Temp
-        Temp = SR.ReadLine : Map(28, 21, 130) = Temp
-        Temp = SR.ReadLine : Map(29, 6, 134) = Temp
-        Temp = SR.ReadLine : Map(16, 18, 137) = Temp
-        Temp = SR.ReadLine : Map(18, 13, 138) = Temp
-        Temp = SR.ReadLine : Map(19, 20, 138) = Temp
-        Temp = SR.ReadLine : Map(32, 20, 138) = Temp
-        Temp = SR.ReadLine : Map(22, 9, 139) = Temp
-        Temp = SR.ReadLine : Map(36, 15, 139) = Temp
-        Temp = SR.ReadLine : Map(27, 20, 139) = Temp
-        Temp = SR.ReadLine : Map(17, 7, 140) = Temp
-        Temp = SR.ReadLine : Map(28, 8, 141) = Temp
-        Temp = SR.ReadLine : Map(20, 25, 142) = Temp
-        Temp = SR.ReadLine : Map(29, 19, 144) = Temp
-        Temp = SR.ReadLine : Map(13, 7, 145) = Temp
-        Temp = SR.ReadLine : Map(6, 13, 146) = Temp
-        Temp = SR.ReadLine : Map(22, 12, 147) = Temp
-        Temp = SR.ReadLine : Map(22, 8, 148) = Temp
-        Temp = SR.ReadLine : Map(36, 24, 150) = Temp
-        Temp = SR.ReadLine : Map(10, 15, 151) = Temp
-        Temp = SR.ReadLine : Map(20, 17, 153) = Temp
-        Temp = SR.ReadLine : Map(6, 24, 155) = Temp
-        Temp = SR.ReadLine : Map(32, 2, 158) = Temp
-        Temp = SR.ReadLine : Map(7, 11, 159) = Temp
-        Temp = SR.ReadLine : Map(30, 12, 159) = Temp
-        Temp = SR.ReadLine : Map(30, 10, 160) = Temp
-        Temp = SR.ReadLine : Map(34, 12, 160) = Temp
-        Temp = SR.ReadLine : Map(4, 15, 160) = Temp
-        Temp = SR.ReadLine : Map(26, 18, 164) = Temp
-        Temp = SR.ReadLine : Map(35, 19, 166) = Temp
-        Temp = SR.ReadLine : Map(30, 15, 169) = Temp
-        Temp = SR.ReadLine : Map(27, 4, 172) = Temp
-        Temp = SR.ReadLine : Map(30, 26, 172) = Temp
-        Temp = SR.ReadLine : Map(11, 3, 173) = Temp
-        Temp = SR.ReadLine : Map(14, 18, 173) = Temp
-        Temp = SR.ReadLine : Map(4, 26, 175) = Temp
-        Temp = SR.ReadLine : Map(22, 18, 176) = Temp
-        Temp = SR.ReadLine : Map(21, 5, 182) = Temp
-        Temp = SR.ReadLine : Map(35, 19, 184) = Temp
-        Temp = SR.ReadLine : Map(13, 22, 185) = Temp
-        Temp = SR.ReadLine : Map(11, 22, 186) = Temp
-        Temp = SR.ReadLine : Map(28, 22, 186) = Temp
-        Temp = SR.ReadLine : Map(21, 8, 189) = Temp
-        Temp = SR.ReadLine : Map(22, 8, 189) = Temp
-        Temp = SR.ReadLine : Map(24, 9, 189) = Temp
-        Temp = SR.ReadLine : Map(21, 22, 189) = Temp
-        Temp = SR.ReadLine : Map(22, 22, 189) = Temp
-        Temp = SR.ReadLine : Map(19, 19, 190) = Temp
-        Temp = SR.ReadLine : Map(9, 7, 191) = Temp
-        Temp = SR.ReadLine : Map(7, 7, 192) = Temp
-        Temp = SR.ReadLine : Map(5, 4, 198) = Temp
-        Temp = SR.ReadLine : Map(12, 18, 198) = Temp
-        Temp = SR.ReadLine : Map(21, 18, 199) = Temp
-        Temp = SR.ReadLine : Map(30, 8, 200) = Temp
-        Temp = SR.ReadLine : Map(9, 23, 200) = Temp
-        Temp = SR.ReadLine : Map(30, 3, 201) = Temp
-        Temp = SR.ReadLine : Map(20, 3, 204) = Temp
-        Temp = SR.ReadLine : Map(10, 7, 204) = Temp
-        Temp = SR.ReadLine : Map(33, 13, 204) = Temp
-        Temp = SR.ReadLine : Map(9, 16, 204) = Temp
-        Temp = SR.ReadLine : Map(30, 16, 204) = Temp
-        Temp = SR.ReadLine : Map(4, 20, 204) = Temp
-        Temp = SR.ReadLine : Map(15, 20, 204) = Temp
-        Temp = SR.ReadLine : Map(20, 24, 205) = Temp
-        Temp = SR.ReadLine : Map(9, 2, 208) = Temp
-        Temp = SR.ReadLine : Map(8, 17, 208) = Temp
-        Temp = SR.ReadLine : Map(5, 21, 208) = Temp
-        Temp = SR.ReadLine : Map(8, 10, 209) = Temp
-        Temp = SR.ReadLine : Map(13, 13, 209) = Temp
-        Temp = SR.ReadLine : Map(30, 18, 210) = Temp
-        Temp = SR.ReadLine : Map(33, 21, 210) = Temp
-        Temp = SR.ReadLine : Map(15, 23, 210) = Temp
-        Temp = SR.ReadLine : Map(5, 24, 210) = Temp
-        Temp = SR.ReadLine : Map(15, 23, 211) = Temp
-        Temp = SR.ReadLine : Map(8, 7, 212) = Temp
-        Temp = SR.ReadLine : Map(6, 9, 212) = Temp
-        Temp = SR.ReadLine : Map(17, 10, 212) = Temp
-        Temp = SR.ReadLine : Map(20, 13, 212) = Temp
-        Temp = SR.ReadLine : Map(12, 20, 212) = Temp
-        Temp = SR.ReadLine : Map(16, 21, 212) = Temp
-        Temp = SR.ReadLine : Map(10, 14, 213) = Temp
-        Temp = SR.ReadLine : Map(14, 16, 213) = Temp
-        Temp = SR.ReadLine : Map(12, 17, 213) = Temp
-        Temp = SR.ReadLine : Map(30, 17, 213) = Temp
-        Temp = SR.ReadLine : Map(32, 21, 213) = Temp
-        Temp = SR.ReadLine : Map(13, 8, 214) = Temp
-        Temp = SR.ReadLine : Map(28, 12, 214) = Temp
-        Temp = SR.ReadLine : Map(14, 13, 214) = Temp
-        Temp = SR.ReadLine : Map(31, 17, 214) = Temp
-        Temp = SR.ReadLine : Map(15, 20, 214) = Temp
-        Temp = SR.ReadLine : Map(16, 23, 214) = Temp
-        Temp = SR.ReadLine : Map(29, 7, 215) = Temp
-        Temp = SR.ReadLine : Map(31, 10, 215) = Temp
-        Temp = SR.ReadLine : Map(22, 15, 215) = Temp
-        Temp = SR.ReadLine : Map(20, 17, 215) = Temp
-        Temp = SR.ReadLine : Map(11, 18, 216) = Temp
-        Temp = SR.ReadLine : Map(15, 18, 216) = Temp
-        Temp = SR.ReadLine : Map(15, 21, 216) = Temp
-        Temp = SR.ReadLine : Map(34, 6, 217) = Temp
-        Temp = SR.ReadLine : Map(15, 11, 221) = Temp
-        Temp = SR.ReadLine : Map(5, 15, 221) = Temp
-        Temp = SR.ReadLine : Map(30, 21, 222) = Temp
-        Temp = SR.ReadLine : Map(17, 25, 225) = Temp
-        Temp = SR.ReadLine : Map(27, 12, 227) = Temp
-        Temp = SR.ReadLine : Map(36, 13, 227) = Temp
-        Temp = SR.ReadLine : Map(6, 6, 228) = Temp
-        Temp = SR.ReadLine : Map(24, 9, 230) = Temp
-        Temp = SR.ReadLine : Map(17, 23, 230) = Temp
-        Temp = SR.ReadLine : Map(30, 18, 231) = Temp
-        Temp = SR.ReadLine : Map(19, 4, 232) = Temp
-        Temp = SR.ReadLine : Map(3, 20, 232) = Temp
-        Temp = SR.ReadLine : Map(17, 13, 233) = Temp
-        Temp = SR.ReadLine : Map(12, 21, 234) = Temp
-        Temp = SR.ReadLine : Map(22, 21, 234) = Temp
-        Temp = SR.ReadLine : Map(33, 21, 234) = Temp
-        Temp = SR.ReadLine : Map(1, 16, 235) = Temp
-        Temp = SR.ReadLine : Map(28, 18, 240) = Temp
-        Temp = SR.ReadLine : Map(17, 12, 241) = Temp
-        Temp = SR.ReadLine : Map(21, 14, 241) = Temp
-        Temp = SR.ReadLine : Map(4, 11, 242) = Temp
-        Temp = SR.ReadLine : Map(20, 16, 243) = Temp
-        Temp = SR.ReadLine : Map(21, 15, 246) = Temp
-        Temp = SR.ReadLine : Map(16, 13, 251) = Temp
-        Temp = SR.ReadLine : Map(20, 15, 251) = Temp
-        Temp = SR.ReadLine : Map(21, 15, 253) = Temp
-        Temp = SR.ReadLine : Map(34, 14, 254) = Temp
-        Temp = SR.ReadLine : Map(2, 2, 255) = Temp
-        Temp = SR.ReadLine : Map(1, 14, 255) = Temp
-        Temp = SR.ReadLine : Map(14, 17, 255) = Temp
-        Temp = SR.ReadLine : Map(1, 19, 255) = Temp
-        Temp = SR.ReadLine : Map(1, 26, 255) = Temp
-        Temp = SR.ReadLine : Map(33, 2, 258) = Temp
-        Temp = SR.ReadLine : Map(5, 6, 259) = Temp
+            ' TimeSplits must already hold at least 12 elements.
+            For ub As Integer = 0 To 11
+                Temp = SR.ReadLine
+                TimeSplits(ub) = Integer.Parse(Temp)
+            Next ub
 
-        SR.Close()
+            ' Map lines are stored unparsed, so a short file raises no error here. Cells past the end
+            ' of the file receive Nothing.
+            Temp = SR.ReadLine : Map(34, 4, 5) = Temp
+            Temp = SR.ReadLine : Map(2, 7, 5) = Temp
+            Temp = SR.ReadLine : Map(14, 24, 5) = Temp
+            Temp = SR.ReadLine : Map(18, 18, 7) = Temp
+            Temp = SR.ReadLine : Map(19, 18, 7) = Temp
+            Temp = SR.ReadLine : Map(4, 19, 10) = Temp
+            Temp = SR.ReadLine : Map(5, 27, 13) = Temp
+            Temp = SR.ReadLine : Map(29, 27, 23) = Temp
+            Temp = SR.ReadLine : Map(34, 14, 24) = Temp
+            Temp = SR.ReadLine : Map(32, 8, 29) = Temp
+            Temp = SR.ReadLine : Map(34, 11, 29) = Temp
+            Temp = SR.ReadLine : Map(7, 10, 30) = Temp
+            Temp = SR.ReadLine : Map(32, 10, 31) = Temp
+            Temp = SR.ReadLine : Map(20, 4, 32) = Temp
+            Temp = SR.ReadLine : Map(33, 16, 32) = Temp
+            Temp = SR.ReadLine : Map(20, 17, 33) = Temp
+            Temp = SR.ReadLine : Map(22, 25, 34) = Temp
+            Temp = SR.ReadLine : Map(8, 2, 37) = Temp
+            Temp = SR.ReadLine : Map(35, 2, 38) = Temp
+            Temp = SR.ReadLine : Map(6, 14, 39) = Temp
+            Temp = SR.ReadLine : Map(37, 28, 41) = Temp
+            Temp = SR.ReadLine : Map(18, 20, 44) = Temp
+            Temp = SR.ReadLine : Map(27, 4, 51) = Temp
+            Temp = SR.ReadLine : Map(24, 16, 52) = Temp
+            Temp = SR.ReadLine : Map(26, 14, 53) = Temp
+            Temp = SR.ReadLine : Map(28, 10, 55) = Temp
+            Temp = SR.ReadLine : Map(33, 15, 62) = Temp
+            Temp = SR.ReadLine : Map(10, 4, 63) = Temp
+            Temp = SR.ReadLine : Map(6, 6, 66) = Temp
+            Temp = SR.ReadLine : Map(3, 14, 66) = Temp
+            Temp = SR.ReadLine : Map(12, 19, 66) = Temp
+            Temp = SR.ReadLine : Map(5, 15, 67) = Temp
+            Temp = SR.ReadLine : Map(33, 6, 70) = Temp
+            Temp = SR.ReadLine : Map(17, 12, 71) = Temp
+            Temp = SR.ReadLine : Map(29, 17, 73) = Temp
+            Temp = SR.ReadLine : Map(4, 25, 75) = Temp
+            Temp = SR.ReadLine : Map(20, 12, 80) = Temp
+            Temp = SR.ReadLine : Map(12, 17, 81) = Temp
+            Temp = SR.ReadLine : Map(5, 4, 83) = Temp
+            Temp = SR.ReadLine : Map(34, 12, 84) = Temp
+            Temp = SR.ReadLine : Map(13, 14, 90) = Temp
+            Temp = SR.ReadLine : Map(14, 9, 92) = Temp
+            Temp = SR.ReadLine : Map(34, 16, 92) = Temp
+            Temp = SR.ReadLine : Map(15, 18, 93) = Temp
+            Temp = SR.ReadLine : Map(36, 10, 95) = Temp
+            Temp = SR.ReadLine : Map(27, 18, 99) = Temp
+            Temp = SR.ReadLine : Map(28, 16, 100) = Temp
+            Temp = SR.ReadLine : Map(14, 16, 101) = Temp
+            Temp = SR.ReadLine : Map(28, 23, 102) = Temp
+            Temp = SR.ReadLine : Map(13, 10, 104) = Temp
+            Temp = SR.ReadLine : Map(28, 24, 109) = Temp
+            Temp = SR.ReadLine : Map(26, 2, 110) = Temp
+            Temp = SR.ReadLine : Map(5, 3, 110) = Temp
+            Temp = SR.ReadLine : Map(16, 3, 110) = Temp
+            Temp = SR.ReadLine : Map(28, 19, 111) = Temp
+            Temp = SR.ReadLine : Map(30, 10, 113) = Temp
+            Temp = SR.ReadLine : Map(5, 13, 113) = Temp
+            Temp = SR.ReadLine : Map(14, 12, 114) = Temp
+            Temp = SR.ReadLine : Map(13, 13, 116) = Temp
+            Temp = SR.ReadLine : Map(7, 9, 118) = Temp
+            Temp = SR.ReadLine : Map(13, 7, 123) = Temp
+            Temp = SR.ReadLine : Map(21, 17, 123) = Temp
+            Temp = SR.ReadLine : Map(29, 14, 124) = Temp
+            Temp = SR.ReadLine : Map(23, 15, 126) = Temp
+            Temp = SR.ReadLine : Map(13, 4, 128) = Temp
+            Temp = SR.ReadLine : Map(28, 21, 130) = Temp
+            Temp = SR.ReadLine : Map(29, 6, 134) = Temp
+            Temp = SR.ReadLine : Map(16, 18, 137) = Temp
+            Temp = SR.ReadLine : Map(18, 13, 138) = Temp
+            Temp = SR.ReadLine : Map(19, 20, 138) = Temp
+            Temp = SR.ReadLine : Map(32, 20, 138) = Temp
+            Temp = SR.ReadLine : Map(22, 9, 139) = Temp
+            Temp = SR.ReadLine : Map(36, 15, 139) = Temp
+            Temp = SR.ReadLine : Map(27, 20, 139) = Temp
+            Temp = SR.ReadLine : Map(17, 7, 140) = Temp
+            Temp = SR.ReadLine : Map(28, 8, 141) = Temp
+            Temp = SR.ReadLine : Map(20, 25, 142) = Temp
+            Temp = SR.ReadLine : Map(29, 19, 144) = Temp
+            Temp = SR.ReadLine : Map(13, 7, 145) = Temp
+            Temp = SR.ReadLine : Map(6, 13, 146) = Temp
+            Temp = SR.ReadLine : Map(22, 12, 147) = Temp
+            Temp = SR.ReadLine : Map(22, 8, 148) = Temp
+            Temp = SR.ReadLine : Map(36, 24, 150) = Temp
+            Temp = SR.ReadLine : Map(10, 15, 151) = Temp
+            Temp = SR.ReadLine : Map(20, 17, 153) = Temp
+            Temp = SR.ReadLine : Map(6, 24, 155) = Temp
+            Temp = SR.ReadLine : Map(32, 2, 158) = Temp
+            Temp = SR.ReadLine : Map(7, 11, 159) = Temp
+            Temp = SR.ReadLine : Map(30, 12, 159) = Temp
+            Temp = SR.ReadLine : Map(30, 10, 160) = Temp
+            Temp = SR.ReadLine : Map(34, 12, 160) = Temp
+            Temp = SR.ReadLine : Map(4, 15, 160) = Temp
+            Temp = SR.ReadLine : Map(26, 18, 164) = Temp
+            Temp = SR.ReadLine : Map(35, 19, 166) = Temp
+            Temp = SR.ReadLine : Map(30, 15, 169) = Temp
+            Temp = SR.ReadLine : Map(27, 4, 172) = Temp
+            Temp = SR.ReadLine : Map(30, 26, 172) = Temp
+            Temp = SR.ReadLine : Map(11, 3, 173) = Temp
+            Temp = SR.ReadLine : Map(14, 18, 173) = Temp
+            Temp = SR.ReadLine : Map(4, 26, 175) = Temp
+            Temp = SR.ReadLine : Map(22, 18, 176) = Temp
+            Temp = SR.ReadLine : Map(21, 5, 182) = Temp
+            Temp = SR.ReadLine : Map(35, 19, 184) = Temp
+            Temp = SR.ReadLine : Map(13, 22, 185) = Temp
+            Temp = SR.ReadLine : Map(11, 22, 186) = Temp
+            Temp = SR.ReadLine : Map(28, 22, 186) = Temp
+            Temp = SR.ReadLine : Map(21, 8, 189) = Temp
+            Temp = SR.ReadLine : Map(22, 8, 189) = Temp
+            Temp = SR.ReadLine : Map(24, 9, 189) = Temp
+            Temp = SR.ReadLine : Map(21, 22, 189) = Temp
+            Temp = SR.ReadLine : Map(22, 22, 189) = Temp
+            Temp = SR.ReadLine : Map(19, 19, 190) = Temp
+            Temp = SR.ReadLine : Map(9, 7, 191) = Temp
+            Temp = SR.ReadLine : Map(7, 7, 192) = Temp
+            Temp = SR.ReadLine : Map(5, 4, 198) = Temp
+            Temp = SR.ReadLine : Map(12, 18, 198) = Temp
+            Temp = SR.ReadLine : Map(21, 18, 199) = Temp
+            Temp = SR.ReadLine : Map(30, 8, 200) = Temp
+            Temp = SR.ReadLine : Map(9, 23, 200) = Temp
+            Temp = SR.ReadLine : Map(30, 3, 201) = Temp
+            Temp = SR.ReadLine : Map(20, 3, 204) = Temp
+            Temp = SR.ReadLine : Map(10, 7, 204) = Temp
+            Temp = SR.ReadLine : Map(33, 13, 204) = Temp
+            Temp = SR.ReadLine : Map(9, 16, 204) = Temp
+            Temp = SR.ReadLine : Map(30, 16, 204) = Temp
+            Temp = SR.ReadLine : Map(4, 20, 204) = Temp
+            Temp = SR.ReadLine : Map(15, 20, 204) = Temp
+            Temp = SR.ReadLine : Map(20, 24, 205) = Temp
+            Temp = SR.ReadLine : Map(9, 2, 208) = Temp
+            Temp = SR.ReadLine : Map(8, 17, 208) = Temp
+            Temp = SR.ReadLine : Map(5, 21, 208) = Temp
+            Temp = SR.ReadLine : Map(8, 10, 209) = Temp
+            Temp = SR.ReadLine : Map(13, 13, 209) = Temp
+            Temp = SR.ReadLine : Map(30, 18, 210) = Temp
+            Temp = SR.ReadLine : Map(33, 21, 210) = Temp
+            Temp = SR.ReadLine : Map(15, 23, 210) = Temp
+            Temp = SR.ReadLine : Map(5, 24, 210) = Temp
+            Temp = SR.ReadLine : Map(15, 23, 211) = Temp
+            Temp = SR.ReadLine : Map(8, 7, 212) = Temp
+            Temp = SR.ReadLine : Map(6, 9, 212) = Temp
+            Temp = SR.ReadLine : Map(17, 10, 212) = Temp
+            Temp = SR.ReadLine : Map(20, 13, 212) = Temp
+            Temp = SR.ReadLine : Map(12, 20, 212) = Temp
+            Temp = SR.ReadLine : Map(16, 21, 212) = Temp
+            Temp = SR.ReadLine : Map(10, 14, 213) = Temp
+            Temp = SR.ReadLine : Map(14, 16, 213) = Temp
+            Temp = SR.ReadLine : Map(12, 17, 213) = Temp
+            Temp = SR.ReadLine : Map(30, 17, 213) = Temp
+            Temp = SR.ReadLine : Map(32, 21, 213) = Temp
+            Temp = SR.ReadLine : Map(13, 8, 214) = Temp
+            Temp = SR.ReadLine : Map(28, 12, 214) = Temp
+            Temp = SR.ReadLine : Map(14, 13, 214) = Temp
+            Temp = SR.ReadLine : Map(31, 17, 214) = Temp
+            Temp = SR.ReadLine : Map(15, 20, 214) = Temp
+            Temp = SR.ReadLine : Map(16, 23, 214) = Temp
+            Temp = SR.ReadLine : Map(29, 7, 215) = Temp
+            Temp = SR.ReadLine : Map(31, 10, 215) = Temp
+            Temp = SR.ReadLine : Map(22, 15, 215) = Temp
+            Temp = SR.ReadLine : Map(20, 17, 215) = Temp
+            Temp = SR.ReadLine : Map(11, 18, 216) = Temp
+            Temp = SR.ReadLine : Map(15, 18, 216) = Temp
+            Temp = SR.ReadLine : Map(15, 21, 216) = Temp
+            Temp = SR.ReadLine : Map(34, 6, 217) = Temp
+            Temp = SR.ReadLine : Map(15, 11, 221) = Temp
+            Temp = SR.ReadLine : Map(5, 15, 221) = Temp
+            Temp = SR.ReadLine : Map(30, 21, 222) = Temp
+            Temp = SR.ReadLine : Map(17, 25, 225) = Temp
+            Temp = SR.ReadLine : Map(27, 12, 227) = Temp
+            Temp = SR.ReadLine : Map(36, 13, 227) = Temp
+            Temp = SR.ReadLine : Map(6, 6, 228) = Temp
+            Temp = SR.ReadLine : Map(24, 9, 230) = Temp
+            Temp = SR.ReadLine : Map(17, 23, 230) = Temp
+            Temp = SR.ReadLine : Map(30, 18, 231) = Temp
+            Temp = SR.ReadLine : Map(19, 4, 232) = Temp
+            Temp = SR.ReadLine : Map(3, 20, 232) = Temp
+            Temp = SR.ReadLine : Map(17, 13, 233) = Temp
+            Temp = SR.ReadLine : Map(12, 21, 234) = Temp
+            Temp = SR.ReadLine : Map(22, 21, 234) = Temp
+            Temp = SR.ReadLine : Map(33, 21, 234) = Temp
+            Temp = SR.ReadLine : Map(1, 16, 235) = Temp
+            Temp = SR.ReadLine : Map(28, 18, 240) = Temp
+            Temp = SR.ReadLine : Map(17, 12, 241) = Temp
+            Temp = SR.ReadLine : Map(21, 14, 241) = Temp
+            Temp = SR.ReadLine : Map(4, 11, 242) = Temp
+            Temp = SR.ReadLine : Map(20, 16, 243) = Temp
+            Temp = SR.ReadLine : Map(21, 15, 246) = Temp
+            Temp = SR.ReadLine : Map(16, 13, 251) = Temp
+            Temp = SR.ReadLine : Map(20, 15, 251) = Temp
+            Temp = SR.ReadLine : Map(21, 15, 253) = Temp
+            Temp = SR.ReadLine : Map(34, 14, 254) = Temp
+            Temp = SR.ReadLine : Map(2, 2, 255) = Temp
+            Temp = SR.ReadLine : Map(1, 14, 255) = Temp
+            Temp = SR.ReadLine : Map(14, 17, 255) = Temp
+            Temp = SR.ReadLine : Map(1, 19, 255) = Temp
+            Temp = SR.ReadLine : Map(1, 26, 255) = Temp
+            Temp = SR.ReadLine : Map(33, 2, 258) = Temp
+            Temp = SR.ReadLine : Map(5, 6, 259) = Temp
+        Finally
+            SR.Close()
+        End Try
 
         ' The save point is taken from the loaded state, not from whatever was set before the
         ' load.
@@ -282,31 +284,33 @@ Partial Public Class Form1
         Dim SR As New StreamReader(Application.StartupPath & "\ctrls.txt")
         Dim ua As Integer
 
-        Temp = SR.ReadLine
-        ' Enum.Parse accepts a name or a number, case-sensitively. It throws ArgumentException on
-        ' an unknown name and ArgumentNullException on a missing line. The Object it returns is
-        ' converted to Keys implicitly.
-        Me.UpKey = [Enum].Parse(GetType(Keys), Temp)
-        Temp = SR.ReadLine
-        Me.DownKey = [Enum].Parse(GetType(Keys), Temp)
-        Temp = SR.ReadLine
-        Me.LeftKey = [Enum].Parse(GetType(Keys), Temp)
-        Temp = SR.ReadLine
-        Me.RightKey = [Enum].Parse(GetType(Keys), Temp)
-        Temp = SR.ReadLine
-        Me.InteractKey = [Enum].Parse(GetType(Keys), Temp)
-        Temp = SR.ReadLine
-        Me.ClearKey = [Enum].Parse(GetType(Keys), Temp)
-        Temp = SR.ReadLine
-        Me.WalkKey = [Enum].Parse(GetType(Keys), Temp)
-        Temp = SR.ReadLine
-        Me.RetryKey = [Enum].Parse(GetType(Keys), Temp)
-        Temp = SR.ReadLine
-        Me.DisplayKey = [Enum].Parse(GetType(Keys), Temp)
-        Temp = SR.ReadLine
-        Me.CameraKey = [Enum].Parse(GetType(Keys), Temp)
-
-        SR.Close()
+        Try
+            Temp = SR.ReadLine
+            ' Enum.Parse accepts a name or a number, case-sensitively. It throws ArgumentException on
+            ' an unknown name and ArgumentNullException on a missing line. The Object it returns is
+            ' converted to Keys implicitly.
+            Me.UpKey = [Enum].Parse(GetType(Keys), Temp)
+            Temp = SR.ReadLine
+            Me.DownKey = [Enum].Parse(GetType(Keys), Temp)
+            Temp = SR.ReadLine
+            Me.LeftKey = [Enum].Parse(GetType(Keys), Temp)
+            Temp = SR.ReadLine
+            Me.RightKey = [Enum].Parse(GetType(Keys), Temp)
+            Temp = SR.ReadLine
+            Me.InteractKey = [Enum].Parse(GetType(Keys), Temp)
+            Temp = SR.ReadLine
+            Me.ClearKey = [Enum].Parse(GetType(Keys), Temp)
+            Temp = SR.ReadLine
+            Me.WalkKey = [Enum].Parse(GetType(Keys), Temp)
+            Temp = SR.ReadLine
+            Me.RetryKey = [Enum].Parse(GetType(Keys), Temp)
+            Temp = SR.ReadLine
+            Me.DisplayKey = [Enum].Parse(GetType(Keys), Temp)
+            Temp = SR.ReadLine
+            Me.CameraKey = [Enum].Parse(GetType(Keys), Temp)
+        Finally
+            SR.Close()
+        End Try
 
     End Sub
 

@@ -212,7 +212,7 @@ Partial Public Class Form1
                 Beasts(0).X = 100
                 Beasts(0).Y = 380 + 50 * HexagonWave(Tick / (20 * 4))
                 Beasts(1).X = Beasts(0).Y - 220
-                Beasts(1).Y = (Beasts(1).Y = 420)
+                Beasts(1).Y = 420
                 Beasts(2).X = Beasts(1).Y
                 Beasts(2).Y = 460
                 Beasts(3).X = 340
@@ -452,7 +452,7 @@ Public Class Sonic3
             End If
             ' Audio.Volume is in hundredths of a decibel, with 0 as full volume. For example, 80
             ' percent gives -200, which is -2 dB, and 100 percent gives 0.
-            Dim Tvar As Integer = (Percent - 100) * 10
+            Dim Tvar As Integer = (MusicVol - 100) * 10
             If Bbx IsNot Nothing Then
                 Bbx.Volume = Tvar
             End If

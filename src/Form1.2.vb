@@ -622,6 +622,11 @@ Partial Public Class Form1
             SpriTx.Dispose()
             SpriVxB.Dispose()
             FontTx.Dispose()
+            CloudTx.Dispose()
+            TextBfr.Dispose()
+            TimerBfr.Dispose()
+            RainVxB.Dispose()
+            If DownVxB IsNot Nothing Then DownVxB.Dispose()
             D9.Dispose()
 
         Catch deX As DirectXException

@@ -14,7 +14,9 @@ Partial Public Class Form1
         Next
         ' All effect flags are reset before the Select, so a case only needs to turn effects on.
         ' An id that matches no case, such as one below 0 or above 262, keeps the previous
-        ' AreaName, Ts and music but has every effect off.
+        ' AreaName, Ts and music but has every effect off. The last depth layer's buffer is
+        ' released here, since every case that turns HasDepth on makes a new one.
+        If DownVxB IsNot Nothing Then DownVxB.Dispose()
         HasDepth = False
         WindsEnabled = False
         FogEnable = False

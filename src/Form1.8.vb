@@ -47,6 +47,8 @@ Partial Public Class Form1
             ' height, so every offset stays fixed. For 40 x 30 tiles that is 14400 + 39 x 30 x 6 +
             ' 40 x 29 x 6 = 28380 vertices, which the buffer must hold.
             For Y = 0 To MY
+                ' A row starts with no raised neighbour carried over from the end of the last row.
+                N = False
                 For X = 0 To MX
 
                     ' Determine Spot in map
@@ -178,7 +180,7 @@ Partial Public Class Form1
                                 vta(K + 10) = vta(K + 8)
                                 vta(K + 11) = vta(K + 7)
                             Else
-                                S = (Convert.ToInt32(C)) * dTX * 2
+                                S = (Convert.ToInt32(C) Mod 64) * dTX * 2
                                 U = (Convert.ToInt32(C) \ 64) * dTY * 2
                                 vta(K + 6) = vta(K - 10)
                                 vta(K + 6).Tu = S

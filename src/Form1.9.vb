@@ -207,6 +207,7 @@ Partial Public Class Form1
         End If
         
         If RainEnable Then
+            D9.VertexFormat = CustomVertex.PositionColored.Format
             D9.SetStreamSource(0, RainVxB, 0)
             D9.DrawPrimitives(PrimitiveType.LineList, 0, RAINDROPCOUNT)
         End If
@@ -224,7 +225,7 @@ Partial Public Class Form1
         D9.DrawPrimitives(PrimitiveType.TriangleList, 0, 4 * 4 - 0)
         If TextTimer > 0 Then
             D9.SetStreamSource(0, TextBfr, 0)
-            D9.DrawPrimitives(PrimitiveType.TriangleList, 0, CusLines * 90 << 2)
+            D9.DrawPrimitives(PrimitiveType.TriangleList, 0, CusLines * 90 << 1)
             ' Maximum 100(0..99)-ig bele is fér a Primitive Buffer-be!
         End If
         D9.RenderState.ZBufferEnable = True
@@ -388,21 +389,24 @@ End Sub
         Dim e As String
         Dim s As Integer
         Dim j As Integer, i As Integer
-        Do
-            line = sr.ReadLine
-            nums = line.Split(" "c)
+        Try
             Do
-                e = nums(j)
-                s = CInt(Integer.Parse(e))
-                ' The first index is the token position within a line and the second is the line
-                ' number.
-                WorldMapIndex(j, i) = s
-                j += 1
-            Loop Until j >= 17
-            j = 0
-            i += 1
-        Loop Until i >= 17
-        sr.Close()
+                line = sr.ReadLine
+                nums = line.Split(" "c)
+                Do
+                    e = nums(j)
+                    s = CInt(Integer.Parse(e))
+                    ' The first index is the token position within a line and the second is the line
+                    ' number.
+                    WorldMapIndex(j, i) = s
+                    j += 1
+                Loop Until j >= 17
+                j = 0
+                i += 1
+            Loop Until i >= 17
+        Finally
+            sr.Close()
+        End Try
 
     End Sub
     Private Sub LoadMap(ByVal FN As String, ByVal MI As Integer)
@@ -415,30 +419,33 @@ End Sub
         Dim i As Integer
         Dim j As Integer
         Dim l As Integer
-        Do
-            line = sr.ReadLine
+        Try
             Do
-                s = line.Chars(l)
-                ' A cell starting with '?' or '!' runs up to but not including the next '@', and
-                ' the '@' is skipped. So "?12@a" yields the cells "?12" and "a".
-                If s = "?"c OrElse s = "!"c Then
-                    ' With no later '@', IndexOf returns -1 and Substring throws.
-                    t = line.IndexOf("@"c, l)
-                    t -= l
-                    Map(i, j, MI) = line.Substring(l, t)
-                    i += 1
-                    l += 1 + t
-                Else
-                    Map(i, j, MI) = line.Substring(l, 1)
-                    i += 1
-                    l += 1
-                End If
-            Loop Until i > MX
-            i = 0
-            l = 0
-            j += 1
-        Loop Until j > MY
-        sr.Close()
+                line = sr.ReadLine
+                Do
+                    s = line.Chars(l)
+                    ' A cell starting with '?' or '!' runs up to but not including the next '@', and
+                    ' the '@' is skipped. So "?12@a" yields the cells "?12" and "a".
+                    If s = "?"c OrElse s = "!"c Then
+                        ' With no later '@', IndexOf returns -1 and Substring throws.
+                        t = line.IndexOf("@"c, l)
+                        t -= l
+                        Map(i, j, MI) = line.Substring(l, t)
+                        i += 1
+                        l += 1 + t
+                    Else
+                        Map(i, j, MI) = line.Substring(l, 1)
+                        i += 1
+                        l += 1
+                    End If
+                Loop Until i > MX
+                i = 0
+                l = 0
+                j += 1
+            Loop Until j > MY
+        Finally
+            sr.Close()
+        End Try
 
     End Sub
 

@@ -1,6 +1,6 @@
 ''' <summary>Jobs 12, 15 and 17: lifts and beasts, area properties and music, saving and loading.</summary>
 Public Class WorldTests
-    ''' <summary>Job 12, lifts and beasts: a lift carries the player by its own move, and a beast kills only on overlap, not on touching edges.</summary>
+    ''' <summary>Job 12, lifts and beasts: a lift carries the player by its own move, and a beast kills only on overlap, not on touching edges; each screen sets its own beasts' paths.</summary>
     <Fact>
     Public Sub LiftsCarryAndBeastsKillOnlyOnOverlap()
         Dim G As New Game()
@@ -25,6 +25,12 @@ Public Class WorldTests
         G.Run("BeastPsn")
         Assert.Equal(Form1.DispModes.Death, G("Dispmode"))
         Assert.Equal(0, G("SecTick"))
+
+        ' On screen 199 beast 1 keeps to Y 420, and beast 2 takes that as its X.
+        G("MapID") = 199
+        G.Run("BeastPsn")
+        Dim Beasts As Point() = CType(G("Beasts"), Point())
+        Assert.Equal({420, 420}, {Beasts(1).Y, Beasts(2).X})
     End Sub
 
     ''' <summary>
