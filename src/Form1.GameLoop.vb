@@ -531,7 +531,7 @@ Partial Public Class Form1
                         TextTimer = 100
                         Call SetupFonts(TextBfr, Me.D9)
                     ElseIf SecTick = 750 Then
-                        If (SFlagFlags And TOGGLEXYRATE) <> 0 Then Map(28, 7, MM) = "'"
+                        If (SFlagFlags And &H80) = &H80 Then Map(28, 7, MM) = "'"
                         For J = 0 To 8
                             StarSplash(J) = New Point(560, 140)
                             StarVelocity(J) = New PointF(Cos(Tick + J), Sin(Tick + J))

@@ -25,7 +25,7 @@ Partial Public Class Form1
                 Cursorloc -= 1
                 If Cursorloc < 0 Then Cursorloc = 0
                 ' If enter is pressed...
-            ElseIf e.KeyCode = Keys.Enter OrElse e.KeyCode = MX Then
+            ElseIf e.KeyCode = Keys.Enter OrElse e.KeyCode = Keys.Right Then
                 If Cursorloc = 0 Then
                     Dispmode = DispModes.Regular
                     ' A new game starts with Tick at zero, and Tick is the Time value on the stats
@@ -53,7 +53,7 @@ Partial Public Class Form1
             ElseIf e.KeyCode = Keys.Up Then
                 ControlCursorloc -= 1
                 If ControlCursorloc < 0 Then ControlCursorloc = 0
-            ElseIf e.KeyCode = Keys.Enter OrElse e.KeyCode = MX Then
+            ElseIf e.KeyCode = Keys.Enter OrElse e.KeyCode = Keys.Right Then
                 If ControlCursorloc = 4 Then
                     Dispmode = DispModes.MainMenu
                 Else
@@ -119,8 +119,7 @@ Partial Public Class Form1
                             If UpKey = Keys.W Then
                                 UpKey = Keys.Up
                                 LeftKey = Keys.Left
-                                ' The arrow scheme uses MX for right, not Keys.Right.
-                                RightKey = MX
+                                RightKey = Keys.Right
                                 DownKey = Keys.Down
                             Else
                                 UpKey = Keys.W

@@ -63,9 +63,7 @@ Partial Public Class Form1
             Case 32 To 41
                 AreaName = "Langag City"
                 Ts = 0
-                ' MX is the last column of the scan below as well as map 39 here, so changing it
-                ' moves both.
-                If MapID = MX OrElse MapID = 40 Then
+                If MapID = 39 OrElse MapID = 40 Then
                     WindsEnabled = True
                 Else
                     WindsEnabled = False
@@ -171,9 +169,7 @@ Partial Public Class Form1
                 AreaName = "Rolkoce"
                 Ts = 6
                 HasDepth = False
-                ' TOGGLEXYRATE equals 128, so this tests map 128 and ties the check to that
-                ' constant.
-                If MapID = TOGGLEXYRATE Then
+                If MapID = 128 Then
                     WindsEnabled = True
                     HasDepth = True
                     DepthMark = -1

@@ -124,13 +124,13 @@ Partial Public Class Form1
     Private Sub SetupRain(ByVal vxbf As VertexBuffer, ByVal D9 As Device)
         Dim tvsa As Array = vxbf.Lock(0, 0)
         Dim i As Integer
-        Dim len As Integer = TOGGLEXYRATE
+        Dim len As Integer = 128
         Dim tvs() As CustomVertex.PositionColored = tvsa 'Hogyan változtathatom meg a vertex buffer-t anélkül, hogy hozzányúlnék? -- GOOOH, Nem is kell eztmegérteni.
         ' The upper bound is inclusive, so RAINDROPCOUNTEX + 1 drops are written, using 2 vertices
         ' each.
         For i = 0 To RAINDROPCOUNTEX
             tvs(2 * i) = New CustomVertex.PositionColored(Rain(i), &HFFFF0000I)
-            ' Each drop is a line running from its position to TOGGLEXYRATE units further along Z.
+            ' Each drop is a line running from its position to len units further along Z.
             tvs(2 * i + 1) = New CustomVertex.PositionColored(Rain(i).X, Rain(i).Y, Rain(i).Z + len, &HFFFF8000I)
         Next
         vxbf.Unlock()
@@ -274,8 +274,8 @@ Partial Public Class Form1
 
         D9.Material = Skin
         D9.SetTexture(0, SpriTx)
-        ' The offset is in bytes, so drawing starts at vertex index NUMPRIMITIVESFORSPRITES.
-        D9.SetStreamSource(0, SpriVxB, NUMPRIMITIVESFORSPRITES * CustomVertex.PositionNormalTextured.StrideSize)
+        ' The offset is in bytes, so drawing starts at vertex index 30, the player's first.
+        D9.SetStreamSource(0, SpriVxB, 30 * CustomVertex.PositionNormalTextured.StrideSize)
         D9.DrawPrimitives(PrT, 0, 2)
         D9.EndScene()
         D9.Present()

@@ -114,9 +114,7 @@ Partial Public Class Form1
                 SW.WriteLine(Map(21, 17, 123))
                 SW.WriteLine(Map(29, 14, 124))
                 SW.WriteLine(Map(23, 15, 126))
-                ' TOGGLEXYRATE is 128 here, so this line writes cell (13, 4, 128). Changing that
-                ' constant changes which cell is saved in this slot.
-                SW.WriteLine(Map(13, 4, TOGGLEXYRATE))
+                SW.WriteLine(Map(13, 4, 128))
                 SW.WriteLine(Map(28, 21, 130))
                 SW.WriteLine(Map(29, 6, 134))
                 SW.WriteLine(Map(16, 18, 137))

@@ -309,12 +309,12 @@ Partial Public Class Form1
 
         ' The player is 16 units square, against 20 for lifts and creatures. SDir picks a
         ' 1/16-wide texture column, so 0 to 15 stays on the texture.
-        vta(NUMPRIMITIVESFORSPRITES) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(Self.X, Self.Y, 1 + SHigh, 0, 0, 1, SDir / 16.0!, 0 / 32.0!)
+        vta(30) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(Self.X, Self.Y, 1 + SHigh, 0, 0, 1, SDir / 16.0!, 0 / 32.0!)
         vta(31) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(Self.X + 16, Self.Y, 1 + SHigh, 0, 0, 1, (SDir + 1) / 16.0!, 0 / 32.0!)
         vta(32) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(Self.X, Self.Y + 16, 1 + SHigh, 0, 0, 1, SDir / 16.0!, 1 / 8.0!)
         vta(33) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(Self.X + 16, Self.Y + 16, 1 + SHigh, 0, 0, 1, (SDir + 1) / 16.0!, 1 / 8.0!)
         vta(34) = vta(32)
-        vta(CHARLINECOUNT) = vta(31)
+        vta(35) = vta(31)
 
 
         ' Creatures start right after the player's six vertices. BeastSet picks a 1/8-tall row at
