@@ -27,7 +27,7 @@ Partial Public Class Form1
     Private Sub BeastPsn()
         ' All five slots are parked at -3200 each tick, so a slot that the current screen leaves
         ' unset can never overlap the player.
-        For a As Byte = 0 To 4
+        For a As Byte = 0 To BEASTSMAX
             Beasts(a).X = -3200
             Beasts(a).Y = -3200
             BeastHigh(a) = 0
@@ -318,7 +318,7 @@ Partial Public Class Form1
                 Beasts(0).Y = 320 + 60 * HexagonWave(Tick / (35 * 4) + 1)
         End Select
 
-        For a As Byte = 0 To 4
+        For a As Byte = 0 To BEASTSMAX
             ' Horizontal overlap alone arms GoBeast, even without a hit. Beast boxes are 20 wide
             ' and the player's are 16, and the strict > means boxes that only touch edges do not
             ' count.
@@ -343,7 +343,7 @@ Partial Public Class Form1
     ''' </summary>
     Private Function SelfColWithLift() As Integer
         Dim a As Integer, b As Integer = 255
-        For a = 0 To 4
+        For a = 0 To LIFTSMAX
             ' Once a lift is found the loop stops, so the lowest index wins when lifts overlap.
             If b <> 255 Then Exit For
             ' Unlike the beast test, these comparisons let boxes that only touch edges count as

@@ -453,7 +453,7 @@ Partial Public Class Form1
                         ' A collected flag's bit marks its cell on map MM with "'". Bits &H1
                         ' through &H800 cover the twelve flags.
                         If (SFlagFlags And &H1) = &H1 Then Map(19, 5, MM) = "'"
-                        For J = 0 To 8
+                        For J = 0 To STARSMAX
                             StarSplash(J) = New Point(380, 100)
                             ' Each of the nine stars starts at the flag's row with a unit velocity
                             ' at an angle of Tick + J radians. It moves 8 units per pass below.
@@ -466,7 +466,7 @@ Partial Public Class Form1
                         Call SetupFonts(TextBfr, Me.D9)
                     ElseIf SecTick = 150 Then
                         If (SFlagFlags And &H2) = &H2 Then Map(19, 7, MM) = "'"
-                        For J = 0 To 8
+                        For J = 0 To STARSMAX
                             StarSplash(J) = New Point(380, 140)
                             StarVelocity(J) = New PointF(Cos(Tick + J), Sin(Tick + J))
                         Next J
@@ -477,7 +477,7 @@ Partial Public Class Form1
                         Call SetupFonts(TextBfr, Me.D9)
                     ElseIf SecTick = 250 Then
                         If (SFlagFlags And &H4) = &H4 Then Map(19, 9, MM) = "'"
-                        For J = 0 To 8
+                        For J = 0 To STARSMAX
                             StarSplash(J) = New Point(380, 180)
                             StarVelocity(J) = New PointF(Cos(Tick + J), Sin(Tick + J))
                         Next J
@@ -488,7 +488,7 @@ Partial Public Class Form1
                         Call SetupFonts(TextBfr, Me.D9)
                     ElseIf SecTick = 350 Then
                         If (SFlagFlags And &H8) = &H8 Then Map(19, 20, MM) = "'"
-                        For J = 0 To 8
+                        For J = 0 To STARSMAX
                             StarSplash(J) = New Point(380, 400)
                             StarVelocity(J) = New PointF(Cos(Tick + J), Sin(Tick + J))
                         Next J
@@ -499,7 +499,7 @@ Partial Public Class Form1
                         Call SetupFonts(TextBfr, Me.D9)
                     ElseIf SecTick = 450 Then
                         If (SFlagFlags And &H10) = &H10 Then Map(19, 22, MM) = "'"
-                        For J = 0 To 8
+                        For J = 0 To STARSMAX
                             StarSplash(J) = New Point(380, 440)
                             StarVelocity(J) = New PointF(Cos(Tick + J), Sin(Tick + J))
                         Next J
@@ -510,7 +510,7 @@ Partial Public Class Form1
                         Call SetupFonts(TextBfr, Me.D9)
                     ElseIf SecTick = 550 Then
                         If (SFlagFlags And &H20) = &H20 Then Map(19, 24, MM) = "'"
-                        For J = 0 To 8
+                        For J = 0 To STARSMAX
                             StarSplash(J) = New Point(380, 480)
                             StarVelocity(J) = New PointF(Cos(Tick + J), Sin(Tick + J))
                         Next J
@@ -521,7 +521,7 @@ Partial Public Class Form1
                         Call SetupFonts(TextBfr, Me.D9)
                     ElseIf SecTick = 650 Then
                         If (SFlagFlags And &H40) = &H40 Then Map(28, 5, MM) = "'"
-                        For J = 0 To 8
+                        For J = 0 To STARSMAX
                             StarSplash(J) = New Point(560, 100)
                             StarVelocity(J) = New PointF(Cos(Tick + J), Sin(Tick + J))
                         Next J
@@ -532,7 +532,7 @@ Partial Public Class Form1
                         Call SetupFonts(TextBfr, Me.D9)
                     ElseIf SecTick = 750 Then
                         If (SFlagFlags And &H80) = &H80 Then Map(28, 7, MM) = "'"
-                        For J = 0 To 8
+                        For J = 0 To STARSMAX
                             StarSplash(J) = New Point(560, 140)
                             StarVelocity(J) = New PointF(Cos(Tick + J), Sin(Tick + J))
                         Next J
@@ -543,7 +543,7 @@ Partial Public Class Form1
                         Call SetupFonts(TextBfr, Me.D9)
                     ElseIf SecTick = 850 Then
                         If (SFlagFlags And &H100) = &H100 Then Map(28, 9, MM) = "'"
-                        For J = 0 To 8
+                        For J = 0 To STARSMAX
                             StarSplash(J) = New Point(560, 180)
                             StarVelocity(J) = New PointF(Cos(Tick + J), Sin(Tick + J))
                         Next J
@@ -554,7 +554,7 @@ Partial Public Class Form1
                         Call SetupFonts(TextBfr, Me.D9)
                     ElseIf SecTick = 950 Then
                         If (SFlagFlags And &H200) = &H200 Then Map(28, 20, MM) = "'"
-                        For J = 0 To 8
+                        For J = 0 To STARSMAX
                             StarSplash(J) = New Point(560, 400)
                             StarVelocity(J) = New PointF(Cos(Tick + J), Sin(Tick + J))
                         Next J
@@ -565,7 +565,7 @@ Partial Public Class Form1
                         Call SetupFonts(TextBfr, Me.D9)
                     ElseIf SecTick = 1050 Then
                         If (SFlagFlags And &H400) = &H400 Then Map(28, 22, MM) = "'"
-                        For J = 0 To 8
+                        For J = 0 To STARSMAX
                             StarSplash(J) = New Point(560, 440)
                             StarVelocity(J) = New PointF(Cos(Tick + J), Sin(Tick + J))
                         Next J
@@ -576,7 +576,7 @@ Partial Public Class Form1
                         Call SetupFonts(TextBfr, Me.D9)
                     ElseIf SecTick = 1150 Then
                         If (SFlagFlags And &H800) = &H800 Then Map(28, 24, MM) = "'"
-                        For J = 0 To 8
+                        For J = 0 To STARSMAX
                             StarSplash(J) = New Point(560, 480)
                             StarVelocity(J) = New PointF(Cos(Tick + J), Sin(Tick + J))
                         Next J
@@ -593,7 +593,7 @@ Partial Public Class Form1
                         Dispmode = DispModes.Regular
                         ShowStars = False
                     End If
-                    For J = 0 To 8
+                    For J = 0 To STARSMAX
                         StarSplash(J).X += 8 * StarVelocity(J).X
                         StarSplash(J).Y += 8 * StarVelocity(J).Y
                         SAng(J) = 50 * J + 0.25 * (Tick Mod 360)

@@ -416,7 +416,7 @@ Partial Public Class Form1
         ' Every slot is parked at -3200 and rebuilt on each call, so a room not listed below has
         ' no lifts, and a room only uses the slots it sets. Skilift and SkiHigh need at least 5
         ' elements. Slot 0 is never placed below, so it always stays parked.
-        For uc As Integer = 0 To 4
+        For uc As Integer = 0 To LIFTSMAX
             Skilift(uc).X = -3200
             Skilift(uc).Y = -3200
             SkiHigh(uc) = 0

@@ -9,7 +9,7 @@ Partial Public Class Form1
         ' This is the next WindLeft slot the tile scan will fill.
         Dim no As Integer = 0
         ' Every entry starts each map at -400, and entries the map never fills keep that value.
-        For i As Integer = 0 To 3
+        For i As Integer = 0 To WINDSMAX
             WindLeft(i) = -400
         Next
         ' All effect flags are reset before the Select, so a case only needs to turn effects on.

@@ -70,15 +70,15 @@ Partial Public Class Form1
             End If
 
             If WindsEnabled Then
-                For k = 0 To 3
+                For k = 0 To WINDSMAX
                     ' Each wind column is 20 px wide starting at WindLeft(k), and any horizontal
                     ' overlap with the 16 px box counts.
                     If Self.X + 16 > WindLeft(k) AndAlso Self.X < WindLeft(k) + 20 Then
                         KeyPressHandling(False, False, False, True, False)
                         WasForcedMove = True
-                        ' Setting k to 3 ends the loop, so overlapping several wind columns still
-                        ' pushes down only once per tick.
-                        k = 3
+                        ' Setting k to WINDSMAX ends the loop, so overlapping several wind columns
+                        ' still pushes down only once per tick.
+                        k = WINDSMAX
                     End If
                 Next
             End If
@@ -97,7 +97,7 @@ Partial Public Class Form1
                     ' right goes down. The next four steps on z go straight while TurnCooldown
                     ' counts down, so a turn happens at most every fifth step.
                     KeyPressHandling(SDir = 3, SDir = 0, SDir = 1, SDir = 2, True)
-                    TurnCooldown = 4
+                    TurnCooldown = TURNCOOLDOWNMAX
                 Else
                     KeyPressHandling(SDir = 0, SDir = 1, SDir = 2, SDir = 3, False)
                     TurnCooldown -= 1
@@ -138,7 +138,7 @@ Partial Public Class Form1
                     If HasJumpBoots Then
                         ' A jump starts only from JumpCooldown 0. At 4 the jump has ended, and if
                         ' all four corners are still over a crevice the player falls anyway.
-                        If JumpCooldown = 4 Then HoleHandling() Else If JumpCooldown = 0 Then JumpCooldown = 1
+                        If JumpCooldown = JUMPLIMIT Then HoleHandling() Else If JumpCooldown = 0 Then JumpCooldown = 1
                     Else
                         HoleHandling()
                     End If
@@ -246,7 +246,7 @@ Partial Public Class Form1
 
         ' The reset comes after the crevice check above, so the landing test at 4 gets exactly one
         ' chance before the next jump can begin.
-        If JumpCooldown = 4 Then JumpCooldown = 0
+        If JumpCooldown = JUMPLIMIT Then JumpCooldown = 0
     End Sub
 
     Private Sub ProcessDiscovery(ByVal S As String)
@@ -598,7 +598,7 @@ Partial Public Class Form1
                     ' Zeroing both counters ends both loops after this pass, because each Next
                     ' steps them to -1.
                     CurX = 0 : CurY = 0
-                    TeleportCooldown = 8
+                    TeleportCooldown = TELEPORTCOOLDOWNMAX
                 End If
             Next
         Next
@@ -743,11 +743,11 @@ Partial Public Class Form1
             End If
         End If
 
-        ' The bounds match MX and MY. A whole cell starting with LH becomes just RH, and the
+        ' A whole cell starting with LH becomes just RH, and the
         ' reverse, dropping any text after the first character. The Else keeps a swapped cell from
         ' being swapped back in the same pass.
-        For Y = 0 To 29
-            For X = 0 To 39
+        For Y = 0 To MY
+            For X = 0 To MX
                 If Map(X, Y, MapID).Chars(0) = LH Then
                     Map(X, Y, MapID) = RH
                 Else

@@ -151,7 +151,7 @@ Partial Public Class Form1
     Private Sub RenderRegular()
         ' Steps through MapTx(0) to MapTx(3), changing every 4 ticks, so one full cycle takes 16
         ' ticks.
-        Dim ff As Integer = (Tick \ 4) Mod 4 'Ez a what-is.txt file-ból van.
+        Dim ff As Integer = (Tick \ 4) Mod ANIMFRAMECT 'Ez a what-is.txt file-ból van.
 
         'Render every polygon:
         D9.Clear(ClearFlags.Target Or ClearFlags.ZBuffer, Color.SeaGreen, 1.0F, 0)

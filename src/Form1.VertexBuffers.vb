@@ -291,7 +291,7 @@ Partial Public Class Form1
         ' Each quad writes top-left, top-right, bottom-left and bottom-right, then repeats 2 and
         ' 1, giving triangles (0, 1, 2) and (3, 2, 1). Lifts use texture u 0 to 1/16, v 3/8 to
         ' 1/2.
-        For X = 0 To 5 - 1
+        For X = 0 To LIFTSMAX
 
             ' sprites
 
@@ -320,7 +320,7 @@ Partial Public Class Form1
         ' Creatures start right after the player's six vertices. BeastSet picks a 1/8-tall row at
         ' u 12/16, so 0 to 7 stays on the texture.
         DoorAdd = 6 * 6
-        For X = 0 To 5 - 1
+        For X = 0 To BEASTSMAX
             vta(DoorAdd + 0) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(Beasts(X).X, Beasts(X).Y, 1 + BeastHigh(X), 0, 0, 1, 0 / 16.0! + 12 / 16.0!, BeastSet / 8.0!)
             vta(DoorAdd + 1) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(Beasts(X).X + 20, Beasts(X).Y, 1 + BeastHigh(X), 0, 0, 1, 1 / 16.0! + 12 / 16.0!, BeastSet / 8.0!)
             vta(DoorAdd + 2) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(Beasts(X).X, Beasts(X).Y + 20, 1 + BeastHigh(X), 0, 0, 1, 0 / 16.0! + 12 / 16.0!, (BeastSet + 1) / 8.0!)
@@ -337,7 +337,7 @@ Partial Public Class Form1
         ' Mod 15 = 3 gives 60 to 120.
         If WindsEnabled Then
 
-            For X = 0 To 4 - 1
+            For X = 0 To WINDSMAX
                 vta(DoorAdd + 0) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(WindLeft(X), 20 * (Tick Mod 15), 20, 0, 0, 1, 0 / 16.0!, 8 / 16.0!)
                 vta(DoorAdd + 1) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(WindLeft(X) + 20, 20 * (Tick Mod 15), 20, 0, 0, 1, 1 / 16.0!, 8 / 16.0!)
                 vta(DoorAdd + 2) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(WindLeft(X), 20 * (Tick Mod 15) * 2, 20, 0, 0, 1, 0 / 16.0!, 10 / 16.0!)
@@ -357,7 +357,7 @@ Partial Public Class Form1
             ' turned by SAng radians. At SAng = 0 the corners sit at +X, +Y, -Y and -X of the
             ' centre. Vertices 0 and 3 are opposite, as are 1 and 2, so the two triangles share
             ' the 1 to 2 diagonal.
-            For X = 0 To 8
+            For X = 0 To STARSMAX
                 vta(DoorAdd + 0) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(StarSplash(X).X + 14.0! + 14.0 * Math.Cos(SAng(X)), StarSplash(X).Y + 14.0! - 14.0 * Math.Sin(SAng(X)), 40, 0, 0, 1, 1 / 16.0!, 8 / 16.0!)
                 vta(DoorAdd + 1) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(StarSplash(X).X + 14.0! + 14.0 * Math.Sin(SAng(X)), StarSplash(X).Y + 14.0! + 14.0 * Math.Cos(SAng(X)), 40, 0, 0, 1, 2 / 16.0!, 8 / 16.0!)
                 vta(DoorAdd + 2) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(StarSplash(X).X + 14.0! - 14.0 * Math.Sin(SAng(X)), StarSplash(X).Y + 14.0! - 14.0 * Math.Cos(SAng(X)), 40, 0, 0, 1, 1 / 16.0!, 10 / 16.0!)

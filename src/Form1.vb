@@ -19,8 +19,8 @@ Partial Public Class Form1
     Private Const dAnimTY As Single = 0.5!
     Private Const ANIMFRAMECT As Integer = 4
     Private Const MX As Integer = 39
-    Private Const MY As Integer = MX - 10
-    Private Const MM As Integer = MY + 233
+    Private Const MY As Integer = 29
+    Private Const MM As Integer = 262
     Private Const TLSZ As Integer = 20
     Private Const GX As Integer = 16
     Private Const GY As Integer = 16
@@ -136,7 +136,7 @@ Partial Public Class Form1
     Private CusLines As Integer
     Private TextTimer As Integer
     Private Map(MX, MY, MM) As String
-    Private WorldMapIndex(GX, GX) As Integer
+    Private WorldMapIndex(GX, GY) As Integer
     Private MapID As Integer
     Private Self As System.Drawing.Point
     Private SDir As Integer
@@ -200,9 +200,9 @@ Partial Public Class Form1
     Private CameraKey As Windows.Forms.Keys
     Private ModifyKey As Boolean
     Private Rain(RAINDROPCOUNT - 1) As Vector3
-    Private OnRed(262) As Byte
-    Private OnGreen(262) As Byte
-    Private OnBlue(262) As Byte
+    Private OnRed(MM) As Byte
+    Private OnGreen(MM) As Byte
+    Private OnBlue(MM) As Byte
 
     <System.STAThread()> _
     Public Shared Sub Main()
