@@ -402,9 +402,10 @@ Partial Public Class Form1
     Private Sub SkiPsn()
 
         ' SelfColWithLift runs before the lifts are reset below, so OldPsn receives each lift's
-        ' position from the previous call. CByte throws OverflowException unless the result lies
-        ' in 0..255. Only 0..4 count as a lift index; 5 or more leaves the player where it is.
-        SelfLift = CByte(SelfColWithLift())
+        ' position from the previous call. The conversion to Byte throws OverflowException unless
+        ' the result lies in 0..255. Only 0..4 count as a lift index; 5 or more leaves the player
+        ' where it is.
+        SelfLift = SelfColWithLift()
         Dim ua, ub As Long
         Dim OldPsn As Point
 
@@ -427,137 +428,137 @@ Partial Public Class Form1
                 ' The / is floating division, so the phase advances smoothly. HexagonWave has
                 ' period 4, so one cycle here takes 4 * 48 = 192 ticks, and X runs between 280 and
                 ' 340. The Single result is rounded to an integer when stored in the Point.
-                Skilift(1).X = 280 + 30 * HexagonWave(CSng(Tick / 48))
+                Skilift(1).X = 280 + 30 * HexagonWave(Tick / 48)
                 Skilift(1).Y = 100
             Case 28
-                Skilift(1).X = 220 + 40 * HexagonWave(CSng(Tick / 48))
+                Skilift(1).X = 220 + 40 * HexagonWave(Tick / 48)
                 Skilift(1).Y = 380
             Case 29
-                Skilift(1).X = 480 + 40 * HexagonWave(CSng(Tick / 64))
+                Skilift(1).X = 480 + 40 * HexagonWave(Tick / 64)
                 Skilift(1).Y = 380
             Case 30
-                Skilift(1).X = 220 + 40 * HexagonWave(CSng(Tick / 64))
+                Skilift(1).X = 220 + 40 * HexagonWave(Tick / 64)
                 Skilift(1).Y = 200
             Case 86
-                Skilift(1).X = 400 + 40 * HexagonWave(CSng(Tick / 64))
+                Skilift(1).X = 400 + 40 * HexagonWave(Tick / 64)
                 Skilift(1).Y = 200
             Case 93
-                Skilift(1).X = 160 + 80 * HexagonWave(CSng(Tick / 128))
+                Skilift(1).X = 160 + 80 * HexagonWave(Tick / 128)
                 Skilift(1).Y = 180
             Case 99
-                Skilift(1).X = 640 + 20 * HexagonWave(CSng(Tick / 32))
+                Skilift(1).X = 640 + 20 * HexagonWave(Tick / 32)
                 Skilift(1).Y = 120
             Case 101
-                Skilift(1).X = 420 + 60 * HexagonWave(CSng(Tick / 96))
+                Skilift(1).X = 420 + 60 * HexagonWave(Tick / 96)
                 Skilift(1).Y = 260
                 Skilift(2).X = 700
-                Skilift(2).Y = 80 + 110 * HexagonWave(CSng(Tick / 176))
+                Skilift(2).Y = 80 + 110 * HexagonWave(Tick / 176)
             Case 103
-                Skilift(1).X = 140 + 30 * HexagonWave(CSng(Tick / 48))
+                Skilift(1).X = 140 + 30 * HexagonWave(Tick / 48)
                 Skilift(1).Y = 200
                 ' The +1 shifts the phase by a quarter period, so X and Y never move at once. Y
                 ' rises while X holds at 720, then X falls, then Y falls, then X rises, so the
                 ' lift travels round a 40 by 80 rectangle.
-                Skilift(2).X = 680 + 20 * HexagonWave(CSng(Tick / 96 + 1))
-                Skilift(2).Y = 180 + 40 * HexagonWave(CSng(Tick / 96))
+                Skilift(2).X = 680 + 20 * HexagonWave(Tick / 96 + 1)
+                Skilift(2).Y = 180 + 40 * HexagonWave(Tick / 96)
             Case 110
                 Skilift(1).X = 440
-                Skilift(1).Y = 200 + 120 * HexagonWave(CSng(Tick / 96))
+                Skilift(1).Y = 200 + 120 * HexagonWave(Tick / 96)
             Case 119
-                Skilift(1).X = 180 + 80 * HexagonWave(CSng(Tick / 48 + 1))
-                Skilift(1).Y = 220 + 110 * HexagonWave(CSng(Tick / 48))
+                Skilift(1).X = 180 + 80 * HexagonWave(Tick / 48 + 1)
+                Skilift(1).Y = 220 + 110 * HexagonWave(Tick / 48)
             Case 135
                 ' TripointWave spans 0..1 with period 3. X goes from 300 to 560 and back over 192
                 ' of the 288 ticks, then waits at 300 for the other 96.
-                Skilift(1).X = 300 + 260 * TripointWave(CSng(Tick / 96))
+                Skilift(1).X = 300 + 260 * TripointWave(Tick / 96)
                 Skilift(1).Y = 380
             Case 138
-                Skilift(1).X = 500 + 50 * HexagonWave(CSng(Tick / 48))
+                Skilift(1).X = 500 + 50 * HexagonWave(Tick / 48)
                 Skilift(1).Y = 380
             Case 140
-                Skilift(1).X = 300 + 130 * HexagonWave(CSng(Tick / 48))
+                Skilift(1).X = 300 + 130 * HexagonWave(Tick / 48)
                 Skilift(1).Y = 420
             Case 141
                 Skilift(1).X = 700
-                Skilift(1).Y = 140 + 120 * HexagonWave(CSng(Tick / 48))
+                Skilift(1).Y = 140 + 120 * HexagonWave(Tick / 48)
             Case 142
                 Skilift(1).X = 80
                 ' The wave is subtracted, so the lift rises from Y 120 to 80 and back. With the
                 ' divisor 480, one cycle takes 1440 ticks.
-                Skilift(1).Y = 120 - 40 * TripointWave(CSng(Tick / 480))
+                Skilift(1).Y = 120 - 40 * TripointWave(Tick / 480)
             Case 154
-                Skilift(1).X = 200 + 160 * HexagonWave(CSng(Tick / 264))
+                Skilift(1).X = 200 + 160 * HexagonWave(Tick / 264)
                 Skilift(1).Y = 120
             Case 161
-                Skilift(1).X = 120 + 60 * HexagonWave(CSng(Tick / 96))
+                Skilift(1).X = 120 + 60 * HexagonWave(Tick / 96)
                 Skilift(1).Y = 340
             Case 166
                 Skilift(1).X = 600
-                Skilift(1).Y = 380 + 40 * HexagonWave(CSng(Tick / 64))
+                Skilift(1).Y = 380 + 40 * HexagonWave(Tick / 64)
             Case 172
                 Skilift(1).X = 240
-                Skilift(1).Y = 120 + 120 * HexagonWave(CSng(Tick / 128))
+                Skilift(1).Y = 120 + 120 * HexagonWave(Tick / 128)
                 Skilift(2).X = 320
                 ' This mirrors lift 1. One is at Y 120 when the other is at 360, and both pass 240
                 ' at the same moment.
-                Skilift(2).Y = 360 - 120 * HexagonWave(CSng(Tick / 128))
+                Skilift(2).Y = 360 - 120 * HexagonWave(Tick / 128)
             Case 191
-                Skilift(1).X = 360 + 30 * HexagonWave(CSng(Tick / 48))
+                Skilift(1).X = 360 + 30 * HexagonWave(Tick / 48)
                 Skilift(1).Y = 220
                 ' Both slots share the same X, 20 apart in Y, so they move as one piece.
-                Skilift(2).X = 360 + 30 * HexagonWave(CSng(Tick / 48))
+                Skilift(2).X = 360 + 30 * HexagonWave(Tick / 48)
                 Skilift(2).Y = 240
             Case 204
                 ' The +1 offsets here give the same quarter-period shift as in room 103, so each
                 ' of these lifts travels round a rectangle one side at a time.
-                Skilift(1).X = 460 + 140 * HexagonWave(CSng(Tick / 256))
-                Skilift(1).Y = 40 + 90 * HexagonWave(CSng(Tick / 256 + 1))
-                Skilift(2).X = 720 - 120 * HexagonWave(CSng(Tick / 256 + 1))
-                Skilift(2).Y = 200 - 70 * HexagonWave(CSng(Tick / 256))
+                Skilift(1).X = 460 + 140 * HexagonWave(Tick / 256)
+                Skilift(1).Y = 40 + 90 * HexagonWave(Tick / 256 + 1)
+                Skilift(2).X = 720 - 120 * HexagonWave(Tick / 256 + 1)
+                Skilift(2).Y = 200 - 70 * HexagonWave(Tick / 256)
             Case 224
-                Skilift(1).X = 420 + 120 * HexagonWave(CSng(Tick / 48))
+                Skilift(1).X = 420 + 120 * HexagonWave(Tick / 48)
                 Skilift(1).Y = 260
                 SkiHigh(1) = 16
             Case 226
                 Skilift(1).X = 640
-                Skilift(1).Y = 200 + 60 * HexagonWave(CSng(Tick / 48))
+                Skilift(1).Y = 200 + 60 * HexagonWave(Tick / 48)
                 SkiHigh(1) = 16
             Case 228
-                Skilift(1).X = 180 + 30 * HexagonWave(CSng(Tick / 48))
+                Skilift(1).X = 180 + 30 * HexagonWave(Tick / 48)
                 Skilift(1).Y = 360
                 ' The +2 is half a period, so this lift sits at the low end of 100..160 while lift
                 ' 1 sits at the high end of 180..240, and the other way round.
-                Skilift(2).X = 100 + 30 * HexagonWave(CSng(Tick / 48 + 2))
+                Skilift(2).X = 100 + 30 * HexagonWave(Tick / 48 + 2)
                 Skilift(2).Y = 360
             Case 232
-                Skilift(1).X = 440 + 80 * HexagonWave(CSng(Tick / 128))
+                Skilift(1).X = 440 + 80 * HexagonWave(Tick / 128)
                 Skilift(1).Y = 340
             Case 240
                 Skilift(1).X = 460
-                Skilift(1).Y = 60 + 150 * HexagonWave(CSng(Tick / 64))
+                Skilift(1).Y = 60 + 150 * HexagonWave(Tick / 64)
             Case 242
-                Skilift(1).X = 200 + 10 * HexagonWave(CSng(Tick / 64))
+                Skilift(1).X = 200 + 10 * HexagonWave(Tick / 64)
                 Skilift(1).Y = 220
             Case 244
-                Skilift(1).X = 60 + 240 * HexagonWave(CSng(Tick / 180))
+                Skilift(1).X = 60 + 240 * HexagonWave(Tick / 180)
                 Skilift(1).Y = 380
             Case 252
-                Skilift(1).X = 200 + 90 * HexagonWave(CSng(Tick / 144))
+                Skilift(1).X = 200 + 90 * HexagonWave(Tick / 144)
                 Skilift(1).Y = 220
-                Skilift(2).X = 300 + 80 * HexagonWave(CSng(Tick / 128))
+                Skilift(2).X = 300 + 80 * HexagonWave(Tick / 128)
                 Skilift(2).Y = 420
                 SkiHigh(1) = 16
                 SkiHigh(2) = 16
             Case 257
-                Skilift(1).X = 380 + 80 * HexagonWave(CSng(Tick / 128))
+                Skilift(1).X = 380 + 80 * HexagonWave(Tick / 128)
                 Skilift(1).Y = 340
             Case 258
                 Skilift(1).X = 600
-                Skilift(1).Y = 20 + 70 * HexagonWave(CSng(Tick / 112))
+                Skilift(1).Y = 20 + 70 * HexagonWave(Tick / 112)
             Case 259
-                Skilift(1).X = 320 + 40 * HexagonWave(CSng(Tick / 64))
+                Skilift(1).X = 320 + 40 * HexagonWave(Tick / 64)
                 Skilift(1).Y = 300
-                Skilift(2).X = 540 + 20 * HexagonWave(CSng(Tick / 32))
+                Skilift(2).X = 540 + 20 * HexagonWave(Tick / 32)
                 Skilift(2).Y = 280
         End Select
 

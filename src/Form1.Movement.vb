@@ -167,7 +167,7 @@ Partial Public Class Form1
                                         If TileCorners(0) = ">"c AndAlso TileCorners(1) = ">"c AndAlso TileCorners(2) = ">"c AndAlso TileCorners(3) = ">"c Then
                                             If TeleportCooldown = 0 Then TakeTheStairs(True)
                                         Else
-                                            If TileCorners(0) = CChar(Chr(18)) AndAlso TileCorners(1) = CChar(Chr(18)) AndAlso TileCorners(2) = CChar(Chr(18)) AndAlso TileCorners(3) = CChar(Chr(18)) Then
+                                            If TileCorners(0) = Chr(18) AndAlso TileCorners(1) = Chr(18) AndAlso TileCorners(2) = Chr(18) AndAlso TileCorners(3) = Chr(18) Then
                                                 ProcessRestrict(Self.X \ 20, Self.Y \ 20, MapID)
                                             Else
                                                 Dim TempStr As String
@@ -195,28 +195,28 @@ Partial Public Class Form1
                                                                 Map((Self.X + 16 - 1) \ 20, (Self.Y + 16 - 1) \ 20, MapID) = SuitableReplacement((Self.X + 16 - 1) \ 20, (Self.Y + 16 - 1) \ 20)
                                                                 ProcessDiscovery(TempStr)
                                                             Else
-                                                                If TileCorners(0) = CChar(Chr(19)) Then
+                                                                If TileCorners(0) = Chr(19) Then
                                                                     AssignEvent(Self.X \ 20, Self.Y \ 20)
                                                                 Else
-                                                                    If TileCorners(1) = CChar(Chr(19)) Then
+                                                                    If TileCorners(1) = Chr(19) Then
                                                                         AssignEvent((Self.X + 16 - 1) \ 20, Self.Y \ 20)
                                                                     Else
-                                                                        If TileCorners(2) = CChar(Chr(19)) Then
+                                                                        If TileCorners(2) = Chr(19) Then
                                                                             AssignEvent(Self.X \ 20, (Self.Y + 16 - 1) \ 20)
                                                                         Else
-                                                                            If TileCorners(3) = CChar(Chr(19)) Then
+                                                                            If TileCorners(3) = Chr(19) Then
                                                                                 AssignEvent((Self.X + 16 - 1) \ 20, (Self.Y + 16 - 1) \ 20)
                                                                             Else
-                                                                                If TileCorners(0) = CChar(Chr(20)) Then
+                                                                                If TileCorners(0) = Chr(20) Then
                                                                                     Detonate(Self.X \ 20, Self.Y \ 20)
                                                                                 Else
-                                                                                    If TileCorners(1) = CChar(Chr(20)) Then
+                                                                                    If TileCorners(1) = Chr(20) Then
                                                                                         Detonate((Self.X + 16 - 1) \ 20, Self.Y \ 20)
                                                                                     Else
-                                                                                        If TileCorners(2) = CChar(Chr(20)) Then
+                                                                                        If TileCorners(2) = Chr(20) Then
                                                                                             Detonate(Self.X \ 20, (Self.Y + 16 - 1) \ 20)
                                                                                         Else
-                                                                                            If TileCorners(3) = CChar(Chr(20)) Then
+                                                                                            If TileCorners(3) = Chr(20) Then
                                                                                                 Detonate((Self.X + 16 - 1) \ 20, (Self.Y + 16 - 1) \ 20)
                                                                                             End If
                                                                                         End If

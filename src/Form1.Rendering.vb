@@ -110,7 +110,7 @@ Partial Public Class Form1
             Else
                 ' Digit value 0 to 9. Digits sit in the right half of the texture, 1/32 wide each.
                 ' For example, '7' maps to U 0.71875 to 0.75.
-                a = CInt(AscW(tstr(j))) - 48
+                a = AscW(tstr(j)) - 48
                 buf(6 * i) = New CustomVertex.TransformedColoredTextured(p * j, 0, 0, 1, &HFFFFFFFFI, 0.5F + a / 32, 0) : buf(6 * i + 1) = New CustomVertex.TransformedColoredTextured(p * (j + 1), 0, 0, 1, &HFFFFFFFFI, 0.5F + (a + 1) / 32, 0)
                 buf(6 * i + 2) = New CustomVertex.TransformedColoredTextured(p * j, p, 0, 1, &HFFFFFFFFI, 0.5F + a / 32, 1 / 16) : buf(6 * i + 3) = New CustomVertex.TransformedColoredTextured(p * (j + 1), p, 0, 1, &HFFFFFFFFI, 0.5F + (a + 1) / 32, 1 / 16)
                 buf(6 * i + 4) = buf(6 * i + 2)
