@@ -452,9 +452,8 @@ Public Class Sonic3
             End If
             ' Audio.Volume is in hundredths of a decibel, with 0 as full volume. For example, 80
             ' percent gives -200, which is -2 dB, and 100 percent gives 0.
-            Dim Tvar As Integer = (MusicVol - 100) * 10
             If Bbx IsNot Nothing Then
-                Bbx.Volume = Tvar
+                Bbx.Volume = (MusicVol - 100) * 10
             End If
             Return True
         Catch ex As Exception
@@ -464,10 +463,9 @@ Public Class Sonic3
 
     ' Silencer
     Public Sub Silence()
-        Dim Tstr As String = String.Empty
         ' PlaySound effects and the DirectX music are separate outputs, so each is stopped on its
         ' own.
-        PlaySound(Tstr, 0, SND_PURGE)
+        PlaySound(String.Empty, 0, SND_PURGE)
         StopMusic()
     End Sub
 

@@ -9,16 +9,10 @@ Partial Public Class Form1
     Private Sub FormD_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'Load initial direct3D stuff and come up with pretty visuals
         'and vertex/painting information
-        Dim Pa As Drawing.Point
-        Dim V3 As Vector3
-        Dim Pf As PointF
         Dim I As Integer
         Dim J As Integer
         Try
             Dim PrP As New PresentParameters
-            Dim DTm As Date
-            Dim NumGM As Integer
-            Dim MenuStrs() As String
 
             Me.Left = 0
             Me.Top = 0

@@ -282,7 +282,6 @@ Partial Public Class Form1
 
         Dim Temp As String
         Dim SR As New StreamReader(Application.StartupPath & "\ctrls.txt")
-        Dim ua As Integer
 
         Try
             Temp = SR.ReadLine
@@ -317,7 +316,6 @@ Partial Public Class Form1
     Private Sub SaveControls()
 
         Dim SW As New StreamWriter(Application.StartupPath & "\ctrls.txt")
-        Dim ua As Integer
 
         ' ToString writes a key name, and writes combined modifiers as a comma-separated list,
         ' which Enum.Parse in LoadControls reads back.
@@ -406,7 +404,6 @@ Partial Public Class Form1
         ' the result lies in 0..255. Only 0..4 count as a lift index; 5 or more leaves the player
         ' where it is.
         SelfLift = SelfColWithLift()
-        Dim ua, ub As Long
         Dim OldPsn As Point
 
         If SelfLift < 5 Then

@@ -762,9 +762,7 @@ Partial Public Class Form1
     ''' This always yields "0", and the position does not change the result.
     ''' </summary>
     Private Function SuitableReplacement(ByVal X As Integer, ByVal Y As Integer) As String
-        Dim ST As String
-        ST = "0"
-        Return ST
+        Return "0"
     End Function
 
 End Class

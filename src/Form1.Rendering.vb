@@ -7,18 +7,15 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
     Private Sub SetupFonts(ByVal vxbf As VertexBuffer, ByVal D9 As Device)
-        Dim Target As Array
         Dim p As Integer
-        Dim c As Integer, d As Integer, e As Integer
-        Dim U As Single, V As Single
+        Dim c As Integer, d As Integer
         Const TWIDTH As Single = 16.0F
         Const THEIGHT As Single = 16.0F
         Dim VW As Single, VH As Single
         VW = 0.0625F
         VH = 0.125F
 
-        Target = vxbf.Lock(0, 0)
-        Dim buf() As CustomVertex.TransformedColoredTextured = Target
+        Dim buf() As CustomVertex.TransformedColoredTextured = vxbf.Lock(0, 0)
         For j As Integer = 0 To CusLines - 1
             ' At most 90 characters per line are written. Slots past the string's length are not
             ' rewritten in this call.
@@ -83,12 +80,9 @@ Partial Public Class Form1
         vxbf.Unlock()
     End Sub
     Private Sub SetupTimer(ByVal vxbf As VertexBuffer, ByVal D9 As Device)
-        Dim Target As Array
         Dim i As Integer
-        Dim k As Integer
-        Dim b As Integer, a As Integer
+        Dim a As Integer
         Dim p As Single
-        Const TWIDTH As Single = 16.0F
         ' Counts 60 ticks per displayed second, giving the format HH:MM:SS. 216000 = 60 * 3600,
         ' and the hours field wraps at 60.
         Dim tstr As String = (Me.Tick \ 216000 Mod 60).ToString("00") & ":" & _
@@ -97,10 +91,9 @@ Partial Public Class Form1
 
         p = 16.0F
 
-        Target = vxbf.Lock(0, 0)
-        Dim buf() As CustomVertex.TransformedColoredTextured = Target
+        Dim buf() As CustomVertex.TransformedColoredTextured = vxbf.Lock(0, 0)
 
-        For j As Integer = 0 To 7 Step 1
+        For j As Integer = 0 To 7
             ' Positions 2 and 5 are the colons. Each uses a half-width cell at U 13/16 to 13.5/16.
             If j = 2 OrElse j = 5 Then
                 buf(6 * i) = New CustomVertex.TransformedColoredTextured(p * j, 0, 0, 1, &HFFFFFFFFI, 13 / 16, 0) : buf(6 * i + 1) = New CustomVertex.TransformedColoredTextured(p * (j + 1), 0, 0, 1, &HFFFFFFFFI, 13.5 / 16, 0)
@@ -122,10 +115,9 @@ Partial Public Class Form1
         vxbf.Unlock()
     End Sub
     Private Sub SetupRain(ByVal vxbf As VertexBuffer, ByVal D9 As Device)
-        Dim tvsa As Array = vxbf.Lock(0, 0)
         Dim i As Integer
         Dim len As Integer = 128
-        Dim tvs() As CustomVertex.PositionColored = tvsa 'Hogyan változtathatom meg a vertex buffer-t anélkül, hogy hozzányúlnék? -- GOOOH, Nem is kell eztmegérteni.
+        Dim tvs() As CustomVertex.PositionColored = vxbf.Lock(0, 0) 'Hogyan változtathatom meg a vertex buffer-t anélkül, hogy hozzányúlnék? -- GOOOH, Nem is kell eztmegérteni.
         ' The upper bound is inclusive, so RAINDROPCOUNTEX + 1 drops are written, using 2 vertices
         ' each.
         For i = 0 To RAINDROPCOUNTEX
@@ -353,15 +345,13 @@ End Sub
         End Select
     End Function
     Private Function GetNormal(ByVal A As Vector3, ByVal B As Vector3, ByVal C As Vector3) As Vector3
-        Dim N As Vector3
         Dim P As Vector3
         Dim Q As Vector3
         P = Vector3.Subtract(B, A)
         Q = Vector3.Subtract(C, A)
         ' Not normalized: its length is twice the triangle's area, and a degenerate triangle gives
         ' a zero vector. The direction follows the A, B, C winding.
-        N = Vector3.Cross(P, Q)
-        Return N
+        Return Vector3.Cross(P, Q)
     End Function
     Private Sub NormalizeTriangles(ByRef vs() As CustomVertex.PositionNormalTextured, ByVal PrT As PrimitiveType) 'Hibakereső funkció...
         Dim N As Vector3
@@ -386,19 +376,15 @@ End Sub
         Dim sr As StreamReader = New StreamReader(FN)
         Dim line As String
         Dim nums() As String
-        Dim e As String
-        Dim s As Integer
         Dim j As Integer, i As Integer
         Try
             Do
                 line = sr.ReadLine
                 nums = line.Split(" "c)
                 Do
-                    e = nums(j)
-                    s = CInt(Integer.Parse(e))
                     ' The first index is the token position within a line and the second is the line
                     ' number.
-                    WorldMapIndex(j, i) = s
+                    WorldMapIndex(j, i) = Integer.Parse(nums(j))
                     j += 1
                 Loop Until j >= 17
                 j = 0
@@ -412,8 +398,6 @@ End Sub
     Private Sub LoadMap(ByVal FN As String, ByVal MI As Integer)
         Dim sr As StreamReader = New StreamReader(FN)
         Dim line As String
-        Dim nums() As String
-        Dim e As String
         Dim s As Char ' SToP: Ez most vissza lett állítva Char-ra, mert String-gel csak gondot okoztak a karakterek. ["!@", Ne akarj nevet rájuk adni...
         Dim t As Integer
         Dim i As Integer

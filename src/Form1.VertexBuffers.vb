@@ -14,13 +14,9 @@ Partial Public Class Form1
         Dim S As Single
         Dim V As Single
 
-        Dim vt As Array
         ' The cast to PositionNormalTextured() below only works if the buffer was created for that
         ' vertex type. All writes must happen before Unlock.
-        vt = vxbf.Lock(0, Microsoft.DirectX.Direct3D.LockFlags.None)
-
-        Dim vta() As Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured
-        vta = vt
+        Dim vta() As Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured = vxbf.Lock(0, Microsoft.DirectX.Direct3D.LockFlags.None)
 
         ' MI = -1 writes one backdrop of four triangles fanned around (400, 300), the middle of
         ' the 800 x 600 tile area. It reaches 400 past that area in X and 300 in Y, with texture
@@ -275,18 +271,10 @@ Partial Public Class Form1
     ''' start at 66 or 90, and the buffer needs up to 144 vertices.
     ''' </summary>
     Private Sub SetSpriteVertexBufferData(ByVal vxbf As Microsoft.DirectX.Direct3D.VertexBuffer, ByVal D9 As Microsoft.DirectX.Direct3D.Device)
-        Dim SizeOfPDS As Integer
-
-
         Dim DoorAdd As Integer
-        Dim vt As Array
-        vt = vxbf.Lock(0, Microsoft.DirectX.Direct3D.LockFlags.None)
-
-        Dim vta() As Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured
-        vta = vt
+        Dim vta() As Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured = vxbf.Lock(0, Microsoft.DirectX.Direct3D.LockFlags.None)
 
         Dim X As Integer
-        Dim V As Single
 
         ' Each quad writes top-left, top-right, bottom-left and bottom-right, then repeats 2 and
         ' 1, giving triangles (0, 1, 2) and (3, 2, 1). Lifts use texture u 0 to 1/16, v 3/8 to
