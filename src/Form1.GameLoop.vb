@@ -163,7 +163,7 @@ Partial Public Class Form1
 
                             D9.Lights(3).Position = New Vector3(360 + 40 * HexagonWave(3 + Tick / 64), 270 + 30 * HexagonWave(Tick / 64), 250)
                             D9.Lights(3).Range = 1000 - 800 * TriangleWave(Tick / 72)
-                            D9.Lights(3).Attenuation2 = 1 / (20000 * 1)
+                            D9.Lights(3).Attenuation2 = 1 / 20000
                             D9.Lights(3).Diffuse = Color.Orange
                             D9.Lights(3).Enabled = True
                         Else
@@ -202,7 +202,7 @@ Partial Public Class Form1
 
                             D9.Lights(3).Position = New Vector3(360 + 40 * HexagonWave(3 + Tick / 64), 270 + 30 * HexagonWave(Tick / 64), 250)
                             D9.Lights(3).Range = 1000 - 800 * TriangleWave(Tick / 72)
-                            D9.Lights(3).Attenuation2 = 1 / (20000 * 1)
+                            D9.Lights(3).Attenuation2 = 1 / 20000
                             D9.Lights(3).Diffuse = Color.Orange
                             D9.Lights(3).Enabled = True
                         Else

@@ -13,9 +13,7 @@ Partial Public Class Form1
 
         Dim Count As Integer
 
-        ' = is left-associative here, so the mode comparison is made first and its result is then
-        ' compared with True.
-        If Dispmode = DispModes.MainMenu = True Then
+        If Dispmode = DispModes.MainMenu Then
             'Moving around the Menu
             If e.KeyCode = Keys.Down Then
                 ' The menu has rows 0 to 2 and clamps at both ends without wrapping.
@@ -42,7 +40,7 @@ Partial Public Class Form1
                 End If
             End If
 
-        ElseIf Dispmode = DispModes.ContinueScreen = True Then
+        ElseIf Dispmode = DispModes.ContinueScreen Then
             If e.KeyCode = Keys.Down Then
                 ControlCursorloc += 1
                 ' The continue screen has rows 0 to 4. Rows 0 to 3 are save slots and row 4
@@ -76,7 +74,7 @@ Partial Public Class Form1
                     SaveGame(Application.StartupPath & "\S" & ControlCursorloc + 1 & ".qls")
                 End If
             End If
-        ElseIf Dispmode = DispModes.ControlSetup = True Then
+        ElseIf Dispmode = DispModes.ControlSetup Then
             ' The key release after Enter on rows 1 to 6 becomes the binding, whatever key it is.
             ' Rows 0 and 7 never set ModifyKey, so they have no case here.
             If ModifyKey = True Then

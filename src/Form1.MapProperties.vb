@@ -360,8 +360,7 @@ Partial Public Class Form1
         End If
 
         ' This method only ever switches lights 1 to 3 off; alert maps leave them as they were.
-        If AlertEnable Then
-        Else
+        If Not AlertEnable Then
             D9.Lights(1).Enabled = False : D9.Lights(2).Enabled = False : D9.Lights(3).Enabled = False
         End If
 

@@ -214,7 +214,7 @@ Partial Public Class Form1
         D9.VertexFormat = VertexFormats.Diffuse Or VertexFormats.Transformed Or VertexFormats.Texture1
         D9.SetStreamSource(0, TimerBfr, 0)
         ' 8 glyphs of 2 triangles each gives 16 triangles.
-        D9.DrawPrimitives(PrimitiveType.TriangleList, 0, 4 * 4 - 0)
+        D9.DrawPrimitives(PrimitiveType.TriangleList, 0, 16)
         If TextTimer > 0 Then
             D9.SetStreamSource(0, TextBfr, 0)
             D9.DrawPrimitives(PrimitiveType.TriangleList, 0, CusLines * 90 << 1)
@@ -296,8 +296,6 @@ End Sub
             D9.Lights(0).Position = New Vector3(400, 300, LIGHTHEIGHT + 30 * SecTick)
         ElseIf SecTick >= 50 Then
             D9.Lights(0).Position = New Vector3(400, 300, LIGHTHEIGHT + 30 * (75 - SecTick))
-        Else
-
         End If
         D9.Lights(0).Range = 640
         D9.Lights(0).Diffuse = Color.DarkGray
