@@ -39,19 +39,19 @@ Partial Public Class Form1
         Chars(1) = Map((Self.X + 16 - 1) \ 20, Self.Y \ 20, MapID)
         Chars(2) = Map(Self.X \ 20, (Self.Y + 16 - 1) \ 20, MapID)
         Chars(3) = Map((Self.X + 16 - 1) \ 20, (Self.Y + 16 - 1) \ 20, MapID)
-        Dim DetByte As Boolean
-        If Not SrcBRightWll.IndexOf(Chars(0)) < 0 Then DetByte = True Else If Not SrcBRightWll.IndexOf(Chars(2)) < 0 Then DetByte = True
+        Dim Blocked As Boolean
+        If Not SrcBRightWll.IndexOf(Chars(0)) < 0 Then Blocked = True Else If Not SrcBRightWll.IndexOf(Chars(2)) < 0 Then Blocked = True
         ' Y mod 20 <= 4 keeps the figure inside one row (4 + 15 = 19), so both right corners share
         ' a tile.
         If Self.Y Mod 20 <= 4 Then
-            If Not DesBRightWll.IndexOf(Chars(1)) < 0 Then DetByte = True Else If Not DesBRightWll.IndexOf(Chars(3)) < 0 Then DetByte = True
+            If Not DesBRightWll.IndexOf(Chars(1)) < 0 Then Blocked = True Else If Not DesBRightWll.IndexOf(Chars(3)) < 0 Then Blocked = True
         Else
-            If Not DesBRightUpCrnWll.IndexOf(Chars(1)) < 0 Then DetByte = True Else If Not DesBRightDnCrnWll.IndexOf(Chars(3)) < 0 Then DetByte = True
+            If Not DesBRightUpCrnWll.IndexOf(Chars(1)) < 0 Then Blocked = True Else If Not DesBRightDnCrnWll.IndexOf(Chars(3)) < 0 Then Blocked = True
         End If
         ' With X mod 20 <= 4 the figure fits inside one column, so no tile border was crossed and
         ' no wall applies.
-        If Self.X Mod 20 <= 4 Then DetByte = False
-        RightCollDet = DetByte
+        If Self.X Mod 20 <= 4 Then Blocked = False
+        RightCollDet = Blocked
 
     End Function
 
@@ -67,15 +67,15 @@ Partial Public Class Form1
         Chars(1) = Map((Self.X + 16 - 1) \ 20, Self.Y \ 20, MapID)
         Chars(2) = Map(Self.X \ 20, (Self.Y + 16 - 1) \ 20, MapID)
         Chars(3) = Map((Self.X + 16 - 1) \ 20, (Self.Y + 16 - 1) \ 20, MapID)
-        Dim DetByte As Boolean
-        If Not SrcBLeftWll.IndexOf(Chars(1)) < 0 Then DetByte = True Else If Not SrcBLeftWll.IndexOf(Chars(3)) < 0 Then DetByte = True
+        Dim Blocked As Boolean
+        If Not SrcBLeftWll.IndexOf(Chars(1)) < 0 Then Blocked = True Else If Not SrcBLeftWll.IndexOf(Chars(3)) < 0 Then Blocked = True
         If Self.Y Mod 20 <= 4 Then
-            If Not DesBLeftWll.IndexOf(Chars(0)) < 0 Then DetByte = True Else If Not DesBLeftWll.IndexOf(Chars(2)) < 0 Then DetByte = True
+            If Not DesBLeftWll.IndexOf(Chars(0)) < 0 Then Blocked = True Else If Not DesBLeftWll.IndexOf(Chars(2)) < 0 Then Blocked = True
         Else
-            If Not DesBLeftUpCrnWll.IndexOf(Chars(0)) < 0 Then DetByte = True Else If Not DesBLeftDnCrnWll.IndexOf(Chars(2)) < 0 Then DetByte = True
+            If Not DesBLeftUpCrnWll.IndexOf(Chars(0)) < 0 Then Blocked = True Else If Not DesBLeftDnCrnWll.IndexOf(Chars(2)) < 0 Then Blocked = True
         End If
-        If Self.X Mod 20 <= 4 Then DetByte = False
-        LeftCollDet = DetByte
+        If Self.X Mod 20 <= 4 Then Blocked = False
+        LeftCollDet = Blocked
 
     End Function
 
@@ -91,15 +91,15 @@ Partial Public Class Form1
         Chars(1) = Map((Self.X + 16 - 1) \ 20, Self.Y \ 20, MapID)
         Chars(2) = Map(Self.X \ 20, (Self.Y + 16 - 1) \ 20, MapID)
         Chars(3) = Map((Self.X + 16 - 1) \ 20, (Self.Y + 16 - 1) \ 20, MapID)
-        Dim DetByte As Boolean
-        If Not SrcBUpWll.IndexOf(Chars(2)) < 0 Then DetByte = True Else If Not SrcBUpWll.IndexOf(Chars(3)) < 0 Then DetByte = True
+        Dim Blocked As Boolean
+        If Not SrcBUpWll.IndexOf(Chars(2)) < 0 Then Blocked = True Else If Not SrcBUpWll.IndexOf(Chars(3)) < 0 Then Blocked = True
         If Self.X Mod 20 <= 4 Then
-            If Not DesBUpWll.IndexOf(Chars(0)) < 0 Then DetByte = True Else If Not DesBUpWll.IndexOf(Chars(1)) < 0 Then DetByte = True
+            If Not DesBUpWll.IndexOf(Chars(0)) < 0 Then Blocked = True Else If Not DesBUpWll.IndexOf(Chars(1)) < 0 Then Blocked = True
         Else
-            If Not DesBUpLfCrnWll.IndexOf(Chars(0)) < 0 Then DetByte = True Else If Not DesBUpRtCrnWll.IndexOf(Chars(1)) < 0 Then DetByte = True
+            If Not DesBUpLfCrnWll.IndexOf(Chars(0)) < 0 Then Blocked = True Else If Not DesBUpRtCrnWll.IndexOf(Chars(1)) < 0 Then Blocked = True
         End If
-        If Self.Y Mod 20 <= 4 Then DetByte = False
-        UpCollDet = DetByte
+        If Self.Y Mod 20 <= 4 Then Blocked = False
+        UpCollDet = Blocked
 
     End Function
 
@@ -115,15 +115,15 @@ Partial Public Class Form1
         Chars(1) = Map((Self.X + 16 - 1) \ 20, Self.Y \ 20, MapID)
         Chars(2) = Map(Self.X \ 20, (Self.Y + 16 - 1) \ 20, MapID)
         Chars(3) = Map((Self.X + 16 - 1) \ 20, (Self.Y + 16 - 1) \ 20, MapID)
-        Dim DetByte As Boolean
-        If Not SrcBDownWll.IndexOf(Chars(0)) < 0 Then DetByte = True Else If Not SrcBDownWll.IndexOf(Chars(1)) < 0 Then DetByte = True
+        Dim Blocked As Boolean
+        If Not SrcBDownWll.IndexOf(Chars(0)) < 0 Then Blocked = True Else If Not SrcBDownWll.IndexOf(Chars(1)) < 0 Then Blocked = True
         If Self.X Mod 20 <= 4 Then
-            If Not DesBDownWll.IndexOf(Chars(2)) < 0 Then DetByte = True Else If Not DesBDownWll.IndexOf(Chars(3)) < 0 Then DetByte = True
+            If Not DesBDownWll.IndexOf(Chars(2)) < 0 Then Blocked = True Else If Not DesBDownWll.IndexOf(Chars(3)) < 0 Then Blocked = True
         Else
-            If Not DesBDownLfCrnWll.IndexOf(Chars(2)) < 0 Then DetByte = True Else If Not DesBDownRtCrnWll.IndexOf(Chars(3)) < 0 Then DetByte = True
+            If Not DesBDownLfCrnWll.IndexOf(Chars(2)) < 0 Then Blocked = True Else If Not DesBDownRtCrnWll.IndexOf(Chars(3)) < 0 Then Blocked = True
         End If
-        If Self.Y Mod 20 <= 4 Then DetByte = False
-        DownCollDet = DetByte
+        If Self.Y Mod 20 <= 4 Then Blocked = False
+        DownCollDet = Blocked
 
     End Function
 
@@ -154,13 +154,13 @@ Partial Public Class Form1
             Else
                 Self.X -= Self.X Mod 4
             End If
-            Dim TruthByte As Integer
-            TruthByte = SelfColWithLift()
+            Dim LiftHit As Integer
+            LiftHit = SelfColWithLift()
             ' Cleared on every step, so SelfLift holds a value only while the latest
             ' SelfColWithLift result differs from 255. A non-255 result skips every other check.
             SelfLift = 255
-            If TruthByte <> 255 Then
-                SelfLift = TruthByte
+            If LiftHit <> 255 Then
+                SelfLift = LiftHit
             ElseIf GenCollDet(Cur) = True Then
                 Self.Offset(4, 0)
             ElseIf LeftCollDet() = True Then
@@ -205,11 +205,11 @@ Partial Public Class Form1
             Else
                 Self.X += 4 - (Self.X Mod 4)
             End If
-            Dim TruthByte As Integer
-            TruthByte = SelfColWithLift()
+            Dim LiftHit As Integer
+            LiftHit = SelfColWithLift()
             SelfLift = 255
-            If TruthByte <> 255 Then
-                SelfLift = TruthByte
+            If LiftHit <> 255 Then
+                SelfLift = LiftHit
             ElseIf GenCollDet(Cur) = True Then
                 Self.Offset(-4, 0)
             ElseIf RightCollDet() = True Then
@@ -253,11 +253,11 @@ Partial Public Class Form1
             Else
                 Self.Y -= Self.Y Mod 4
             End If
-            Dim TruthByte As Integer
-            TruthByte = SelfColWithLift()
+            Dim LiftHit As Integer
+            LiftHit = SelfColWithLift()
             SelfLift = 255
-            If TruthByte <> 255 Then
-                SelfLift = TruthByte
+            If LiftHit <> 255 Then
+                SelfLift = LiftHit
             ElseIf GenCollDet(Cur) = True Then
                 Self.Offset(0, 4)
             ElseIf UpCollDet() = True Then
@@ -304,11 +304,11 @@ Partial Public Class Form1
             Else
                 Self.Y += 4 - (Self.Y Mod 4)
             End If
-            Dim TruthByte As Integer
-            TruthByte = SelfColWithLift()
+            Dim LiftHit As Integer
+            LiftHit = SelfColWithLift()
             SelfLift = 255
-            If TruthByte <> 255 Then
-                SelfLift = TruthByte
+            If LiftHit <> 255 Then
+                SelfLift = LiftHit
             ElseIf GenCollDet(Cur) = True Then
                 Self.Offset(0, -4)
             ElseIf DownCollDet() = True Then

@@ -6,7 +6,7 @@ Imports Microsoft.DirectX.Direct3D
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Private Sub FormD_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'Load initial direct3D stuff and come up with pretty visuals
         'and vertex/painting information
         Dim I As Integer

@@ -5,7 +5,7 @@ Imports System.Windows.Forms
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Private Sub FormD_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
+    Private Sub Form1_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
         If e.KeyCode = Keys.Escape Then
             ' A second Escape while ExitCooldown is above zero clears Running; a first press only
             ' sets it to 60.

@@ -416,7 +416,7 @@ Partial Public Class Form1
     ''' <summary>
     ''' This only clears Running; the close is not cancelled.
     ''' </summary>
-    Private Sub FormD_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
+    Private Sub Form1_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
         Running = False
     End Sub
 

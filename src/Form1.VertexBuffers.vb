@@ -271,7 +271,7 @@ Partial Public Class Form1
     ''' start at 66 or 90, and the buffer needs up to 144 vertices.
     ''' </summary>
     Private Sub SetSpriteVertexBufferData(ByVal vxbf As Microsoft.DirectX.Direct3D.VertexBuffer, ByVal D9 As Microsoft.DirectX.Direct3D.Device)
-        Dim DoorAdd As Integer
+        Dim VertexOffset As Integer
         Dim vta() As Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured = vxbf.Lock(0, Microsoft.DirectX.Direct3D.LockFlags.None)
 
         Dim X As Integer
@@ -283,15 +283,15 @@ Partial Public Class Form1
 
             ' sprites
 
-            vta(DoorAdd + 0) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(Skilift(X).X, Skilift(X).Y, 1 + SkiHigh(X), 0, 0, 1, 0 / 16.0!, 0 / 32.0! + 3 / 8.0!)
-            vta(DoorAdd + 1) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(Skilift(X).X + 20, Skilift(X).Y, 1 + SkiHigh(X), 0, 0, 1, 1 / 16.0!, 0 / 32.0! + 3 / 8.0!)
-            vta(DoorAdd + 2) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(Skilift(X).X, Skilift(X).Y + 20, 1 + SkiHigh(X), 0, 0, 1, 0 / 16.0!, 1 / 8.0! + 3 / 8.0!)
-            vta(DoorAdd + 3) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(Skilift(X).X + 20, Skilift(X).Y + 20, 1 + SkiHigh(X), 0, 0, 1, 1 / 16.0!, 1 / 8.0! + 3 / 8.0!)
+            vta(VertexOffset + 0) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(Skilift(X).X, Skilift(X).Y, 1 + SkiHigh(X), 0, 0, 1, 0 / 16.0!, 0 / 32.0! + 3 / 8.0!)
+            vta(VertexOffset + 1) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(Skilift(X).X + 20, Skilift(X).Y, 1 + SkiHigh(X), 0, 0, 1, 1 / 16.0!, 0 / 32.0! + 3 / 8.0!)
+            vta(VertexOffset + 2) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(Skilift(X).X, Skilift(X).Y + 20, 1 + SkiHigh(X), 0, 0, 1, 0 / 16.0!, 1 / 8.0! + 3 / 8.0!)
+            vta(VertexOffset + 3) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(Skilift(X).X + 20, Skilift(X).Y + 20, 1 + SkiHigh(X), 0, 0, 1, 1 / 16.0!, 1 / 8.0! + 3 / 8.0!)
 
-            vta(DoorAdd + 4) = vta(DoorAdd + 2)
-            vta(DoorAdd + 5) = vta(DoorAdd + 1)
+            vta(VertexOffset + 4) = vta(VertexOffset + 2)
+            vta(VertexOffset + 5) = vta(VertexOffset + 1)
 
-            DoorAdd = DoorAdd + 6
+            VertexOffset = VertexOffset + 6
 
         Next
 
@@ -307,17 +307,17 @@ Partial Public Class Form1
 
         ' Creatures start right after the player's six vertices. BeastSet picks a 1/8-tall row at
         ' u 12/16, so 0 to 7 stays on the texture.
-        DoorAdd = 6 * 6
+        VertexOffset = 6 * 6
         For X = 0 To BEASTSMAX
-            vta(DoorAdd + 0) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(Beasts(X).X, Beasts(X).Y, 1 + BeastHigh(X), 0, 0, 1, 0 / 16.0! + 12 / 16.0!, BeastSet / 8.0!)
-            vta(DoorAdd + 1) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(Beasts(X).X + 20, Beasts(X).Y, 1 + BeastHigh(X), 0, 0, 1, 1 / 16.0! + 12 / 16.0!, BeastSet / 8.0!)
-            vta(DoorAdd + 2) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(Beasts(X).X, Beasts(X).Y + 20, 1 + BeastHigh(X), 0, 0, 1, 0 / 16.0! + 12 / 16.0!, (BeastSet + 1) / 8.0!)
-            vta(DoorAdd + 3) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(Beasts(X).X + 20, Beasts(X).Y + 20, 1 + BeastHigh(X), 0, 0, 1, 1 / 16.0! + 12 / 16.0!, (BeastSet + 1) / 8.0!)
+            vta(VertexOffset + 0) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(Beasts(X).X, Beasts(X).Y, 1 + BeastHigh(X), 0, 0, 1, 0 / 16.0! + 12 / 16.0!, BeastSet / 8.0!)
+            vta(VertexOffset + 1) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(Beasts(X).X + 20, Beasts(X).Y, 1 + BeastHigh(X), 0, 0, 1, 1 / 16.0! + 12 / 16.0!, BeastSet / 8.0!)
+            vta(VertexOffset + 2) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(Beasts(X).X, Beasts(X).Y + 20, 1 + BeastHigh(X), 0, 0, 1, 0 / 16.0! + 12 / 16.0!, (BeastSet + 1) / 8.0!)
+            vta(VertexOffset + 3) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(Beasts(X).X + 20, Beasts(X).Y + 20, 1 + BeastHigh(X), 0, 0, 1, 1 / 16.0! + 12 / 16.0!, (BeastSet + 1) / 8.0!)
 
-            vta(DoorAdd + 4) = vta(DoorAdd + 2)
-            vta(DoorAdd + 5) = vta(DoorAdd + 1)
+            vta(VertexOffset + 4) = vta(VertexOffset + 2)
+            vta(VertexOffset + 5) = vta(VertexOffset + 1)
 
-            DoorAdd = DoorAdd + 6
+            VertexOffset = VertexOffset + 6
 
         Next
 
@@ -326,15 +326,15 @@ Partial Public Class Form1
         If WindsEnabled Then
 
             For X = 0 To WINDSMAX
-                vta(DoorAdd + 0) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(WindLeft(X), 20 * (Tick Mod 15), 20, 0, 0, 1, 0 / 16.0!, 8 / 16.0!)
-                vta(DoorAdd + 1) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(WindLeft(X) + 20, 20 * (Tick Mod 15), 20, 0, 0, 1, 1 / 16.0!, 8 / 16.0!)
-                vta(DoorAdd + 2) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(WindLeft(X), 20 * (Tick Mod 15) * 2, 20, 0, 0, 1, 0 / 16.0!, 10 / 16.0!)
-                vta(DoorAdd + 3) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(WindLeft(X) + 20, 20 * (Tick Mod 15) * 2, 20, 0, 0, 1, 1 / 16.0!, 10 / 16.0!)
+                vta(VertexOffset + 0) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(WindLeft(X), 20 * (Tick Mod 15), 20, 0, 0, 1, 0 / 16.0!, 8 / 16.0!)
+                vta(VertexOffset + 1) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(WindLeft(X) + 20, 20 * (Tick Mod 15), 20, 0, 0, 1, 1 / 16.0!, 8 / 16.0!)
+                vta(VertexOffset + 2) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(WindLeft(X), 20 * (Tick Mod 15) * 2, 20, 0, 0, 1, 0 / 16.0!, 10 / 16.0!)
+                vta(VertexOffset + 3) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(WindLeft(X) + 20, 20 * (Tick Mod 15) * 2, 20, 0, 0, 1, 1 / 16.0!, 10 / 16.0!)
 
-                vta(DoorAdd + 4) = vta(DoorAdd + 2)
-                vta(DoorAdd + 5) = vta(DoorAdd + 1)
+                vta(VertexOffset + 4) = vta(VertexOffset + 2)
+                vta(VertexOffset + 5) = vta(VertexOffset + 1)
 
-                DoorAdd = DoorAdd + 6
+                VertexOffset = VertexOffset + 6
 
             Next
 
@@ -346,15 +346,15 @@ Partial Public Class Form1
             ' centre. Vertices 0 and 3 are opposite, as are 1 and 2, so the two triangles share
             ' the 1 to 2 diagonal.
             For X = 0 To STARSMAX
-                vta(DoorAdd + 0) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(StarSplash(X).X + 14.0! + 14.0 * Math.Cos(SAng(X)), StarSplash(X).Y + 14.0! - 14.0 * Math.Sin(SAng(X)), 40, 0, 0, 1, 1 / 16.0!, 8 / 16.0!)
-                vta(DoorAdd + 1) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(StarSplash(X).X + 14.0! + 14.0 * Math.Sin(SAng(X)), StarSplash(X).Y + 14.0! + 14.0 * Math.Cos(SAng(X)), 40, 0, 0, 1, 2 / 16.0!, 8 / 16.0!)
-                vta(DoorAdd + 2) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(StarSplash(X).X + 14.0! - 14.0 * Math.Sin(SAng(X)), StarSplash(X).Y + 14.0! - 14.0 * Math.Cos(SAng(X)), 40, 0, 0, 1, 1 / 16.0!, 10 / 16.0!)
-                vta(DoorAdd + 3) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(StarSplash(X).X + 14.0! - 14.0 * Math.Cos(SAng(X)), StarSplash(X).Y + 14.0! + 14.0 * Math.Sin(SAng(X)), 40, 0, 0, 1, 2 / 16.0!, 10 / 16.0!)
+                vta(VertexOffset + 0) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(StarSplash(X).X + 14.0! + 14.0 * Math.Cos(SAng(X)), StarSplash(X).Y + 14.0! - 14.0 * Math.Sin(SAng(X)), 40, 0, 0, 1, 1 / 16.0!, 8 / 16.0!)
+                vta(VertexOffset + 1) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(StarSplash(X).X + 14.0! + 14.0 * Math.Sin(SAng(X)), StarSplash(X).Y + 14.0! + 14.0 * Math.Cos(SAng(X)), 40, 0, 0, 1, 2 / 16.0!, 8 / 16.0!)
+                vta(VertexOffset + 2) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(StarSplash(X).X + 14.0! - 14.0 * Math.Sin(SAng(X)), StarSplash(X).Y + 14.0! - 14.0 * Math.Cos(SAng(X)), 40, 0, 0, 1, 1 / 16.0!, 10 / 16.0!)
+                vta(VertexOffset + 3) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured(StarSplash(X).X + 14.0! - 14.0 * Math.Cos(SAng(X)), StarSplash(X).Y + 14.0! + 14.0 * Math.Sin(SAng(X)), 40, 0, 0, 1, 2 / 16.0!, 10 / 16.0!)
 
-                vta(DoorAdd + 4) = vta(DoorAdd + 2)
-                vta(DoorAdd + 5) = vta(DoorAdd + 1)
+                vta(VertexOffset + 4) = vta(VertexOffset + 2)
+                vta(VertexOffset + 5) = vta(VertexOffset + 1)
 
-                DoorAdd = DoorAdd + 6
+                VertexOffset = VertexOffset + 6
             Next
 
         End If

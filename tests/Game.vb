@@ -4,7 +4,7 @@ Imports System.Runtime.InteropServices
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' One started game: Form1 run by its own FormD_Load in a fresh copy of the program's folder,
+''' One started game: Form1 run by its own Form1_Load in a fresh copy of the program's folder,
 ''' with its private members reached by reflection.
 ''' </summary>
 Friend Class Game
@@ -76,7 +76,7 @@ Friend Class Game
     End Function
 
     Public Sub KeyDown(ByVal Key As Keys)
-        Run("FormD_KeyDown", F, New KeyEventArgs(Key))
+        Run("Form1_KeyDown", F, New KeyEventArgs(Key))
     End Sub
 
     Public Sub KeyUp(ByVal Key As Keys)

@@ -1,4 +1,4 @@
-''' <summary>Jobs 5 and 9 and the rules they rest on, through FormD_KeyDown, Form1_KeyUp and Movement.</summary>
+''' <summary>Jobs 5 and 9 and the rules they rest on, through Form1_KeyDown, Form1_KeyUp and Movement.</summary>
 Public Class MovementTests
     ''' <summary>
     ''' Job 5, walk, run and collide: a held key steps 4 px, walls block, WalkKey reads input only

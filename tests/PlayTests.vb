@@ -1,4 +1,4 @@
-''' <summary>Jobs 6, 13, 16 and 18: what FormD_Load's loop itself does in play.</summary>
+''' <summary>Jobs 6, 13, 16 and 18: what Form1_Load's loop itself does in play.</summary>
 Public Class PlayTests
     ''' <summary>Job 6, region scroll: walking off the right edge slides the player to the next world cell.</summary>
     <Fact>

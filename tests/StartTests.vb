@@ -18,7 +18,7 @@ Public Class StartTests
         End Using
     End Sub
 
-    ''' <summary>Job 1: under Mono the window shown from FormD_Load is mapped and has the focus.</summary>
+    ''' <summary>Job 1: under Mono the window shown from Form1_Load is mapped and has the focus.</summary>
     <Fact>
     Public Sub WindowIsMappedAndFocused()
         Dim Mapped As Object = Nothing, Focused As Boolean
