@@ -80,7 +80,6 @@ Partial Public Class Form1
         vxbf.Unlock()
     End Sub
     Private Sub SetupTimer(ByVal vxbf As VertexBuffer, ByVal D9 As Device)
-        Dim i As Integer
         Dim a As Integer
         Dim p As Single
         ' Counts 60 ticks per displayed second, giving the format HH:MM:SS. 216000 = 60 * 3600,
@@ -96,21 +95,19 @@ Partial Public Class Form1
         For j As Integer = 0 To 7
             ' Positions 2 and 5 are the colons. Each uses a half-width cell at U 13/16 to 13.5/16.
             If j = 2 OrElse j = 5 Then
-                buf(6 * i) = New CustomVertex.TransformedColoredTextured(p * j, 0, 0, 1, &HFFFFFFFFI, 13 / 16, 0) : buf(6 * i + 1) = New CustomVertex.TransformedColoredTextured(p * (j + 1), 0, 0, 1, &HFFFFFFFFI, 13.5 / 16, 0)
-                buf(6 * i + 2) = New CustomVertex.TransformedColoredTextured(p * j, p, 0, 1, &HFFFFFFFFI, 13 / 16, 1 / 16) : buf(6 * i + 3) = New CustomVertex.TransformedColoredTextured(p * (j + 1), p, 0, 1, &HFFFFFFFFI, 13.5 / 16, 1 / 16)
-                buf(6 * i + 4) = buf(6 * i + 2)
-                buf(6 * i + 5) = buf(6 * i + 1)
+                buf(6 * j) = New CustomVertex.TransformedColoredTextured(p * j, 0, 0, 1, &HFFFFFFFFI, 13 / 16, 0) : buf(6 * j + 1) = New CustomVertex.TransformedColoredTextured(p * (j + 1), 0, 0, 1, &HFFFFFFFFI, 13.5 / 16, 0)
+                buf(6 * j + 2) = New CustomVertex.TransformedColoredTextured(p * j, p, 0, 1, &HFFFFFFFFI, 13 / 16, 1 / 16) : buf(6 * j + 3) = New CustomVertex.TransformedColoredTextured(p * (j + 1), p, 0, 1, &HFFFFFFFFI, 13.5 / 16, 1 / 16)
+                buf(6 * j + 4) = buf(6 * j + 2)
+                buf(6 * j + 5) = buf(6 * j + 1)
             Else
                 ' Digit value 0 to 9. Digits sit in the right half of the texture, 1/32 wide each.
                 ' For example, '7' maps to U 0.71875 to 0.75.
                 a = AscW(tstr(j)) - 48
-                buf(6 * i) = New CustomVertex.TransformedColoredTextured(p * j, 0, 0, 1, &HFFFFFFFFI, 0.5F + a / 32, 0) : buf(6 * i + 1) = New CustomVertex.TransformedColoredTextured(p * (j + 1), 0, 0, 1, &HFFFFFFFFI, 0.5F + (a + 1) / 32, 0)
-                buf(6 * i + 2) = New CustomVertex.TransformedColoredTextured(p * j, p, 0, 1, &HFFFFFFFFI, 0.5F + a / 32, 1 / 16) : buf(6 * i + 3) = New CustomVertex.TransformedColoredTextured(p * (j + 1), p, 0, 1, &HFFFFFFFFI, 0.5F + (a + 1) / 32, 1 / 16)
-                buf(6 * i + 4) = buf(6 * i + 2)
-                buf(6 * i + 5) = buf(6 * i + 1)
+                buf(6 * j) = New CustomVertex.TransformedColoredTextured(p * j, 0, 0, 1, &HFFFFFFFFI, 0.5F + a / 32, 0) : buf(6 * j + 1) = New CustomVertex.TransformedColoredTextured(p * (j + 1), 0, 0, 1, &HFFFFFFFFI, 0.5F + (a + 1) / 32, 0)
+                buf(6 * j + 2) = New CustomVertex.TransformedColoredTextured(p * j, p, 0, 1, &HFFFFFFFFI, 0.5F + a / 32, 1 / 16) : buf(6 * j + 3) = New CustomVertex.TransformedColoredTextured(p * (j + 1), p, 0, 1, &HFFFFFFFFI, 0.5F + (a + 1) / 32, 1 / 16)
+                buf(6 * j + 4) = buf(6 * j + 2)
+                buf(6 * j + 5) = buf(6 * j + 1)
             End If
-            ' i starts at 0 and steps with j, so slot i is always the same as j.
-            i += 1
         Next
         vxbf.Unlock()
     End Sub
